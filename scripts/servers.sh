@@ -1,0 +1,35 @@
+#!/usr/bin/env bash
+# Starts the servers SyncDM talks to, all on this machine: MariaDB (the web MySQL database, and the
+# store behind the SQL Server stand-in), the SQL Server stand-in on port 1433, the update server's
+# FTP stand-in on port 21 and the web check's HTTP server on port 80. Loads both schemas.
+set -euo pipefail
+root=$(cd "$(dirname "$0")/.." && pwd)
+cd "$root"
+export MONO_IOMAP=all
+logs=/tmp/syncdm-servers; mkdir -p $logs
+
+mariadb -e 'SELECT 1' >/dev/null 2>&1 || service mariadb start >/dev/null
+mariadb <<'SQL'
+CREATE DATABASE IF NOT EXISTS dm_web;
+CREATE DATABASE IF NOT EXISTS DeliveryMaster;
+CREATE DATABASE IF NOT EXISTS CopyMaster;
+CREATE USER IF NOT EXISTS 'dm_web'@'localhost' IDENTIFIED BY 'dm_web_pass';
+CREATE USER IF NOT EXISTS 'dm_user'@'localhost' IDENTIFIED BY 'dm_pass';
+GRANT ALL ON *.* TO 'dm_web'@'localhost';
+GRANT ALL ON *.* TO 'dm_user'@'localhost';
+SQL
+mariadb dm_web < src/Schema/WebDatabase.sql
+
+standin=stubs/SqlServer/bin/Debug/net48/SqlServerStandIn.exe
+if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
+  nohup mono $standin --listen 127.0.0.1:1433 --mariadb 127.0.0.1:3306 >$logs/sqlserver.log 2>&1 &
+  for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
+fi
+for db in DeliveryMaster CopyMaster; do
+  mono $standin --exec src/Schema/LocalDatabases.sql --user dm_user --password dm_pass --database $db
+done
+
+bash stubs/UpdateServer/start.sh /tmp/syncdm-ftp >$logs/ftp.log 2>&1
+if ! (exec 3<>/dev/tcp/127.0.0.1/80) 2>/dev/null; then
+  nohup python3 -m http.server 80 --bind 127.0.0.1 --directory stubs/WebCheck >$logs/http.log 2>&1 &
+fi

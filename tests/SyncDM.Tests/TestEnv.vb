@@ -1,0 +1,93 @@
+Imports MySql.Data.MySqlClient
+Imports SyncDM.DataImport
+
+''' <summary>
+''' What the tests share: a settings file that points SyncDM at this machine's servers, and rows
+''' seeded and read straight on MariaDB, which holds the web database (dm_web) and the databases
+''' behind the SQL Server stand-in (DeliveryMaster, CopyMaster).
+''' </summary>
+Public Module TestEnv
+
+  Public ReadOnly BaseSettings As String() = {
+    "MSServerName=127.0.0.1", "MSLogin=dm_user", "MSPassword=dm_pass", "MSBaseName=DeliveryMaster",
+    "MyServerName=127.0.0.1", "MyLogin=dm_web", "MyPassword=dm_web_pass", "MyBaseName=dm_web",
+    "SynchroTimeM=5", "PathSynchroCM=", "IsRestartSynchroCM=0", "IsUpdateSynchronizationStatusWEB=1"}
+
+  ''' <summary>
+  ''' A fresh settings file holding BaseSettings, then each "Name=Value" given.
+  ''' </summary>
+  Public Sub WriteSettings(ParamArray Values As String())
+    SyncDM.PathAppData = Nothing
+    Dim dir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "SyncDM")
+    Directory.CreateDirectory(dir)
+    File.Delete(Path.Combine(dir, "SyncDM.xml"))
+    For Each pair In BaseSettings.Concat(Values)
+      Dim i As Integer = pair.IndexOf("="c)
+      SyncDM.CommonNET.SetParamINI(pair.Substring(0, i), pair.Substring(i + 1))
+    Next
+  End Sub
+
+  ''' <summary>WriteSettings, then procSetup run on them as the start runs it.</summary>
+  Public Sub UseSettings(ParamArray Values As String())
+    WriteSettings(Values)
+    SyncDM.procSetup()
+  End Sub
+
+  Public Function Query(ByVal Database As String, ByVal Sql As String, ParamArray Args As Object()) As DataTable
+    Using con As New MySqlConnection("Server=127.0.0.1;Uid=dm_user;Pwd=dm_pass;SslMode=None;Database=" & Database)
+      con.Open()
+      Using cmd As New MySqlCommand(Sql, con)
+        For i As Integer = 0 To Args.Length - 1
+          cmd.Parameters.AddWithValue("@p" & i, Args(i))
+        Next
+        Dim t As New DataTable
+        t.Load(cmd.ExecuteReader())
+        Return t
+      End Using
+    End Using
+  End Function
+
+  Public Function Scalar(ByVal Database As String, ByVal Sql As String, ParamArray Args As Object()) As Object
+    Dim t As DataTable = Query(Database, Sql, Args)
+    Return If(t.Rows.Count = 0, Nothing, t.Rows(0)(0))
+  End Function
+
+  Public Sub Web(ByVal Sql As String, ParamArray Args As Object())
+    Query("dm_web", Sql, Args)
+  End Sub
+
+  Public Sub Local(ByVal Sql As String, ParamArray Args As Object())
+    Query("DeliveryMaster", Sql, Args)
+  End Sub
+
+  ''' <summary>
+  ''' Empties every table of the three databases, then makes this installation the given branch
+  ''' (its CurrentBranchID in GlobalSettings), with branch 1 as the center in TblBranches.
+  ''' </summary>
+  Public Sub ResetDatabases(Optional ByVal Branch As Integer = 2)
+    For Each db In {"dm_web", "DeliveryMaster", "CopyMaster"}
+      For Each r As DataRow In Query(db, "SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = @p0 AND TABLE_TYPE = 'BASE TABLE'", db).Rows
+        Query(db, "TRUNCATE TABLE `" & CStr(r(0)) & "`")
+      Next
+    Next
+    Web("INSERT INTO TblBranches (Id, IsCentral) VALUES (1, 1), (2, 0), (3, 0)")
+    Local("INSERT INTO GlobalSettings (Name, Value, Modified) VALUES ('CurrentBranchID', @p0, NOW())", Branch.ToString)
+  End Sub
+
+  ''' <summary>
+  ''' A DatabaseImporter joined as frmMain.Synchro joins it, with the connection strings procSetup
+  ''' built, and initialised.
+  ''' </summary>
+  Public Function InitializedImporter() As DatabaseImporter
+    Dim dm As New DatabaseImporter
+    dm.remoteConnectionString = SyncDM.MySQL_ConnectionString
+    dm.localConnectionString = SyncDM.SQL_ConnectionString
+    Assert.True(dm.Initialize(), dm.ErrorText)
+    Return dm
+  End Function
+
+  Public Function LogText() As String
+    Return File.ReadAllText(SyncDM.PathAppData & "SyncDM_LogNum1.txt")
+  End Function
+
+End Module
