@@ -29,7 +29,7 @@ for db in DeliveryMaster CopyMaster; do
   mono $standin --exec src/Schema/LocalDatabases.sql --user dm_user --password dm_pass --database $db
 done
 
-bash stubs/UpdateServer/start.sh /tmp/syncdm-ftp >$logs/ftp.log 2>&1
+(exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null || bash stubs/UpdateServer/start.sh /tmp/syncdm-ftp >$logs/ftp.log
 if ! (exec 3<>/dev/tcp/127.0.0.1/80) 2>/dev/null; then
   nohup python3 -m http.server 80 --bind 127.0.0.1 --directory stubs/WebCheck >$logs/http.log 2>&1 &
 fi
