@@ -417,9 +417,7 @@ Namespace DataImport
                                 Try
 
                                     If File.Exists(FN_Version) Then
-                                        If CompareVersion(GetFileVersion(FN_Version), GetFileVersionFromString(FN)) = 2 Then
-                                            FileCM_Is = True
-                                        End If
+                                        FileCM_Is = CompareVersion(GetFileVersion(FN_Version), GetFileVersionFromString(FN)) = 2
                                     Else
                                         FileCM_Is = True
                                     End If
