@@ -202,7 +202,7 @@ Partial Public Class DatabaseImporter
                 SQLCommand1.Parameters.AddWithValue("@Sent", Format(Data(3), "yyyyMMdd HH:mm:ss"))
                 SQLCommand1.Parameters.AddWithValue("@ProjectID", Data(4))
                 SQLCommand1.Parameters.AddWithValue("@IsBindedToCustomer", Data(5))
-                SQLCommand1.Parameters.AddWithValue("@AlternateID", Data(6))
+                SQLCommand1.Parameters.AddWithValue("@AlternateID", NullIfText(Data(6)))
                 SQLCommand1.Parameters.AddWithValue("@IsPrinted", Data(7))
                 SQLCommand1.Parameters.AddWithValue("@BranchID", Data(8))
                 BuldRecordID = SQLCommand1.ExecuteScalar
