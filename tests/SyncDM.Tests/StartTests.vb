@@ -1,20 +1,10 @@
 Public Class StartTests
 
-  ''' <summary>The program's start: My.Application's OnCreateMainForm makes the main form.</summary>
-  Private Class StartProbe
-    Inherits SyncDM.My.MyApplication
-    Public Function CreateMainForm() As SyncDM.frmMain
-      OnCreateMainForm()
-      Return CType(MainForm, SyncDM.frmMain)
-    End Function
-  End Class
-
   <Fact>
   Public Sub StartReadsTheSettingsLogsAndArmsTheTimer()
     WriteSettings("MSServerName=dbhost", "MSLogin=branch_user", "MSBaseName=Branch7", "MyServerName=webhost", "MyLogin=web_user", "MyBaseName=web7", "SynchroTimeM=7")
-    Dim form As SyncDM.frmMain = New StartProbe().CreateMainForm()
+    Dim form As SyncDM.frmMain = StartMainForm()
     Try
-      form.Show()
       Assert.Contains("Data Source=dbhost;", SyncDM.SQL_ConnectionString)
       Assert.Contains("User ID=branch_user;", SyncDM.SQL_ConnectionString)
       Assert.Contains("Initial Catalog=Branch7;", SyncDM.SQL_ConnectionString)

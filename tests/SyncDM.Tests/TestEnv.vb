@@ -8,9 +8,13 @@ Imports SyncDM.DataImport
 ''' </summary>
 Public Module TestEnv
 
+  ''' <summary>MariaDB's and the SQL Server stand-in's ports, when not 3306 and 1433.</summary>
+  Private ReadOnly MariaPort As String = Environment.GetEnvironmentVariable("SYNCDM_MARIADB_PORT")
+  Private ReadOnly SqlPort As String = Environment.GetEnvironmentVariable("SYNCDM_SQL_PORT")
+
   Public ReadOnly BaseSettings As String() = {
-    "MSServerName=127.0.0.1", "MSLogin=dm_user", "MSPassword=dm_pass", "MSBaseName=DeliveryMaster",
-    "MyServerName=127.0.0.1", "MyLogin=dm_web", "MyPassword=dm_web_pass", "MyBaseName=dm_web",
+    "MSServerName=127.0.0.1" & If(SqlPort Is Nothing, "", "," & SqlPort), "MSLogin=dm_user", "MSPassword=dm_pass", "MSBaseName=DeliveryMaster",
+    "MyServerName=127.0.0.1" & If(MariaPort Is Nothing, "", ";Port=" & MariaPort), "MyLogin=dm_web", "MyPassword=dm_web_pass", "MyBaseName=dm_web",
     "SynchroTimeM=5", "PathSynchroCM=", "IsRestartSynchroCM=0", "IsUpdateSynchronizationStatusWEB=1"}
 
   ''' <summary>
@@ -34,7 +38,7 @@ Public Module TestEnv
   End Sub
 
   Public Function Query(ByVal Database As String, ByVal Sql As String, ParamArray Args As Object()) As DataTable
-    Using con As New MySqlConnection("Server=127.0.0.1;Uid=dm_user;Pwd=dm_pass;SslMode=None;Database=" & Database)
+    Using con As New MySqlConnection("Server=127.0.0.1;Port=" & If(MariaPort, "3306") & ";Uid=dm_user;Pwd=dm_pass;SslMode=None;Database=" & Database)
       con.Open()
       Using cmd As New MySqlCommand(Sql, con)
         For i As Integer = 0 To Args.Length - 1
@@ -89,5 +93,42 @@ Public Module TestEnv
   Public Function LogText() As String
     Return File.ReadAllText(SyncDM.PathAppData & "SyncDM_LogNum1.txt")
   End Function
+
+  Private Class StartProbe
+    Inherits SyncDM.My.MyApplication
+    Public Function CreateMainForm() As SyncDM.frmMain
+      OnCreateMainForm()
+      Return CType(MainForm, SyncDM.frmMain)
+    End Function
+  End Class
+
+  ''' <summary>
+  ''' The main form made as the start makes it (My.Application's OnCreateMainForm) and shown, so
+  ''' frmMain_Load has run; log file 1 is emptied first, so LogText holds only this test's lines.
+  ''' </summary>
+  Public Function StartMainForm() As SyncDM.frmMain
+    File.Delete(SyncDM.PathAppData & "SyncDM_LogNum1.txt")
+    Dim form As SyncDM.frmMain = New StartProbe().CreateMainForm()
+    form.Show()
+    Return form
+  End Function
+
+  ''' <summary>
+  ''' Answers the next modal dialogs in turn: a timer started before the click that opens them ticks
+  ''' inside their modal loops and hands each new one (an open form with Modal set) to its answer.
+  ''' </summary>
+  Public Sub AnswerDialogs(ParamArray Answers As Action(Of Form)())
+    Dim pending As New Queue(Of Action(Of Form))(Answers)
+    Dim answered As New List(Of Form)
+    Dim t As New System.Windows.Forms.Timer With {.Interval = 50}
+    AddHandler t.Tick, Sub()
+                         Dim f As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal AndAlso Not answered.Contains(x))
+                         If f Is Nothing Then Return
+                         answered.Add(f)
+                         If pending.Count = 1 Then t.Dispose()
+                         pending.Dequeue()(f)
+                       End Sub
+    t.Start()
+  End Sub
 
 End Module

@@ -1,0 +1,111 @@
+Imports System.Reflection
+
+Public Class TrayTests
+
+  <Fact>
+  Public Sub LogAndADoubleClickOnTheIconShowWhatPCHWrote()
+    WriteSettings()
+    Dim form As SyncDM.frmMain = StartMainForm()
+    Try
+      SyncDM.PCH("first line")
+      form.LogToolStripMenuItem.PerformClick()
+      Assert.True(SyncDM.frmLog1.Visible)
+      Assert.Contains("first line", SyncDM.frmLog1.txtLog.Text)
+      SyncDM.PCH("second line")
+      SyncDM.ShowLog()
+      Assert.Contains("second line", SyncDM.frmLog1.txtLog.Text)
+
+      SyncDM.frmLog1.Close()
+      SyncDM.PCH("third line")
+      GetType(SyncDM.frmMain).GetMethod("NotifyIconMain_MouseDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {form.NotifyIconMain, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+      Assert.True(SyncDM.frmLog1.Visible)
+      Assert.Contains("third line", SyncDM.frmLog1.txtLog.Text)
+    Finally
+      SyncDM.frmLog1?.Dispose()
+      form.Dispose()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ExitLogsHidesTheIconAndClosesEveryForm()
+    WriteSettings()
+    Dim form As SyncDM.frmMain = StartMainForm()
+    Try
+      form.LogToolStripMenuItem.PerformClick()
+      form.ExitToolStripMenuItem.PerformClick()
+      Assert.Contains("Exit programm!", LogText())
+      Assert.False(form.NotifyIconMain.Visible)
+      Assert.True(form.IsDisposed)
+      ' Application.Exit ends the program by closing the forms still open.
+      Assert.True(SyncDM.frmLog1.IsDisposed)
+    Finally
+      SyncDM.PauseWork = False
+      form.Dispose()
+      Application.DoEvents()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub PCH_SaveGoesOnFromAFullFileFiveToAFreshFileOne()
+    WriteSettings("SyncDM_LogNum=5")
+    Dim five As String = SyncDM.PathAppData & "SyncDM_LogNum5.txt"
+    File.WriteAllText(SyncDM.PathAppData & "SyncDM_LogNum1.txt", "oldest log")
+    File.WriteAllBytes(five, New Byte(1999999) {})
+    Try
+      SyncDM.PCH("at the limit")
+      Assert.Contains("at the limit", File.ReadAllText(five))
+      SyncDM.PCH("past the limit")
+      Assert.Equal("1", SyncDM.CommonNET.GetParamINI("SyncDM_LogNum", ""))
+      Assert.DoesNotContain("oldest log", LogText())
+      Assert.Contains("past the limit", LogText())
+      Assert.DoesNotContain("past the limit", File.ReadAllText(five))
+    Finally
+      File.Delete(five)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub SynchroNowLiftsAPauseAndAFailedPassStillStartsTheCompanionOnce()
+    Dim synchroCM As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/SynchroCM/bin/Debug/net48/SynchroCM.exe"))
+    Assert.True(File.Exists(synchroCM), synchroCM)
+    Assert.Empty(Process.GetProcessesByName("SynchroCM"))
+    WriteSettings("MyPassword=wrong", "IsRestartSynchroCM=1", "PathSynchroCM=" & synchroCM)
+    Dim form As SyncDM.frmMain = StartMainForm()
+    Try
+      form.PauseToolStripMenuItem.PerformClick()
+      Assert.True(form.PauseToolStripMenuItem.Checked)
+      Assert.False(form.TimerSynchro.Enabled)
+      form.PauseToolStripMenuItem.PerformClick()
+      Assert.False(form.PauseToolStripMenuItem.Checked)
+      Assert.True(form.TimerSynchro.Enabled)
+
+      form.PauseToolStripMenuItem.PerformClick()
+      form.SynchroNowToolStripMenuItem.PerformClick()
+      Assert.False(SyncDM.PauseWork)
+      Assert.False(form.PauseToolStripMenuItem.Checked)
+      Assert.True(form.TimerSynchro.Enabled)
+      Assert.True(SyncDM.IsError)
+      ' The ErrorText of the failed Initialize, then "Error!", then the companion step.
+      Assert.Matches("(?s)conMySQL\.Open\(\)\s+[^\n]*Access denied.*\d Error!\s+\S+ \S+ Check start SynchroCM!", LogText())
+      Assert.Contains("Start SynchroCM - Ok!", LogText())
+      Assert.Single(Process.GetProcessesByName("SynchroCM"))
+
+      ' The timer's next pass finds it running and starts no second one.
+      form.TimerSynchro.Interval = 10
+      Dim until As Date = Now.AddSeconds(30)
+      Do Until LogText().Contains("Finish synchro 2") OrElse Now > until
+        Application.DoEvents()
+        Threading.Thread.Sleep(10)
+      Loop
+      form.TimerSynchro.Enabled = False
+      Assert.Matches("\d SynchroCM - Ok!", LogText())
+      Assert.Single(Process.GetProcessesByName("SynchroCM"))
+    Finally
+      form.Dispose()
+      For Each p As Process In Process.GetProcessesByName("SynchroCM")
+        p.Kill()
+      Next
+    End Try
+  End Sub
+
+End Class
