@@ -25,7 +25,10 @@ if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   nohup mono $standin --listen 127.0.0.1:1433 --mariadb 127.0.0.1:3306 >$logs/sqlserver.log 2>&1 &
   for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
 fi
-mono $standin --exec src/Schema/LocalDatabases.sql --user dm_user --password dm_pass --database DeliveryMaster
+# The local schema (DROP and CREATE) is loaded once, when DeliveryMaster has no tables yet.
+if [ "$(mariadb -N -e "SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = 'DeliveryMaster'")" = 0 ]; then
+  mono $standin --exec src/Schema/LocalDatabases.sql --user dm_user --password dm_pass --database DeliveryMaster
+fi
 
 (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null || bash stubs/UpdateServer/start.sh /tmp/syncdm-ftp >$logs/ftp.log
 if ! (exec 3<>/dev/tcp/127.0.0.1/80) 2>/dev/null; then

@@ -13,5 +13,12 @@ if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99
 fi
 dotnet build -nologo -v q tests/SyncDM.Tests/SyncDM.Tests.vbproj
+set +e
 mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
-  tests/SyncDM.Tests/bin/Debug/net48/SyncDM.Tests.dll -noshadow -parallel none "$@"
+  tests/SyncDM.Tests/bin/Debug/net48/SyncDM.Tests.dll -noshadow -parallel none "$@" | tee /tmp/syncdm-tests.log
+rc=${PIPESTATUS[0]}
+set -e
+# The runner's summary as a plain "N passed, N failed" line.
+sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' /tmp/syncdm-tests.log |
+  { read -r t e f s; echo "$((t - e - f - s)) passed, $((e + f)) failed, $s skipped"; [ $((e + f)) = 0 ] && [ "$t" -gt 0 ]; }
+exit $rc

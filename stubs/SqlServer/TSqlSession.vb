@@ -19,6 +19,8 @@ Partial Public Class TSqlSession
     b.SslMode = MySqlSslMode.Disabled : b.AllowUserVariables = True : b.CharacterSet = "utf8mb4"
     ' Found rows, not changed rows: an UPDATE that sets the same value still counts, as in SQL Server.
     b.UseAffectedRows = False
+    ' A new session starts without the #temp tables of an earlier one: no pooled MariaDB sessions.
+    b.Pooling = False
     con = New MySqlConnection(b.ConnectionString)
     Try
       con.Open()
