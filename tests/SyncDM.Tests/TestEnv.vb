@@ -131,4 +131,17 @@ Public Module TestEnv
     t.Start()
   End Sub
 
+  ''' <summary>
+  ''' A web database named as MyBaseName names it (such as cyrovik_cm), made from
+  ''' src/Schema/WebDatabase.sql when missing, then emptied, with the branches of ResetDatabases.
+  ''' </summary>
+  Public Sub ResetWebDatabase(ByVal Name As String)
+    Query("dm_web", "CREATE DATABASE IF NOT EXISTS `" & Name & "`")
+    Query(Name, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/Schema/WebDatabase.sql")))
+    For Each r As DataRow In Query(Name, "SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = @p0", Name).Rows
+      Query(Name, "TRUNCATE TABLE `" & CStr(r(0)) & "`")
+    Next
+    Query(Name, "INSERT INTO TblBranches (Id, IsCentral) VALUES (1, 1), (2, 0), (3, 0)")
+  End Sub
+
 End Module

@@ -1,0 +1,98 @@
+Public Class TransferTests
+
+  ''' <summary>A web delivery addressed to ToBranch, changed on the web at ModifDate, for order 501.</summary>
+  Private Shared Sub WebDelivery(ByVal SrcUniqueID As Integer, ByVal ToBranch As Integer, ByVal ModifDate As Date)
+    Web("INSERT INTO CallDeliveries (CallTime, Receiver, State, Address, Quantity, OrderID, Comments, SortOrder, WayBillID, UniqueID, ModifDate, ToBranch, SrcUniqueID) " &
+        "VALUES (@p0, 'Dana', 1, 'web street', '2', 501, '', 0, 77, @p1, @p2, @p3, @p1)", Now.Date, SrcUniqueID, ModifDate, ToBranch)
+  End Sub
+
+  ''' <summary>A local waybill with its LogUpdate row (TableID 5); gives its ID.</summary>
+  Private Shared Function LocalWayBill(ByVal UniqueID As Integer, ByVal ModifDate As Date) As Integer
+    Local("INSERT INTO WayBills (CourierID, CreateDate, BranchID, UniqueID, CourierName) VALUES (3, @p0, 2, @p1, 'O''Neil')", Now.Date, UniqueID)
+    Dim id As Integer = CInt(Scalar("DeliveryMaster", "SELECT ID FROM WayBills WHERE UniqueID = @p0", UniqueID))
+    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (5, @p0, 2, @p1)", id, ModifDate)
+    Return id
+  End Function
+
+  ''' <summary>A local delivery on that waybill with a LogUpdate row (TableID 1) of OperationID; gives the row's NN.</summary>
+  Private Shared Function LocalDelivery(ByVal UniqueID As Integer, ByVal SrcUniqueID As Integer, ByVal ToBranch As Integer, ByVal WayBillID As Integer, ByVal OrderID As Object, ByVal OperationID As Integer) As Integer
+    Local("INSERT INTO CallDeliveries (CallTime, Address, Quantity, OrderID, Comments, WayBillID, UniqueID, ToBranch, SrcUniqueID) VALUES (@p0, 'local street', '1', @p1, '', @p2, @p3, @p4, @p5)",
+          Now.Date, OrderID, WayBillID, UniqueID, ToBranch, SrcUniqueID)
+    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (1, LAST_INSERT_ID(), @p0, @p1)", OperationID, Now.AddMinutes(-5))
+    Return CInt(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate"))
+  End Function
+
+  Private Shared Function LocalParam(ByVal Name As String) As String
+    Return CStr(Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
+  End Function
+
+  <Fact>
+  Public Sub StartTransferTakesDeliveriesForThisBranchWithTheirOrderAndSendsLocalTransfersUp()
+    ResetDatabases(Branch:=2)
+    UseSettings()
+    Web("INSERT INTO TblBlanks (Id, BranchId, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone, RequestType, Sent, AlternateID) " &
+        "VALUES (501, 1, 'a', 'blank owner', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp', 'urgent', @p0, 'A-501')", Now.Date)
+    Web("INSERT INTO Orders (ID, Sent, ProjectID, AlternateID, BranchID) VALUES (501, @p0, 0, 'A-501', 1)", Now.Date)
+    Web("INSERT INTO OrderDatas (ID, Address, Owner) VALUES (501, 'order street', 'web owner')")
+    WebDelivery(9001, 2, Now.AddHours(-1))
+    WebDelivery(9002, 2, Now.AddHours(-1))
+    WebDelivery(9003, 3, Now.AddHours(-1))
+    ' Older web copies of what goes up: they give way.
+    WebDelivery(8001, 3, Now.AddHours(-1))
+    Web("INSERT INTO WayBills (UniqueID, CourierName, ModifDate) VALUES (7001, 'old', @p0)", Now.AddHours(-1))
+    ' Up: deliveries this branch passes to branch 3, on their waybill, for order 601; the first is before the mark.
+    Local("INSERT INTO Orders (ID, Sent, AlternateID, BranchID) VALUES (601, @p0, 'B-601', 2)", Now.Date)
+    Local("INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (601, 'x', 'local owner', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp')")
+    Dim before As Integer = LocalDelivery(8000, 8000, 3, LocalWayBill(7000, Now.AddMinutes(-5)), 601, 4)
+    Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastTransferSendID', @p0)", before.ToString)
+    Dim nn As Integer = LocalDelivery(8001, 8001, 3, LocalWayBill(7001, Now.AddMinutes(-5)), 601, 4)
+
+    Dim dm = InitializedImporter()
+    dm.StartTransfer()
+    Assert.True(dm.ErrorText = "", dm.ErrorText)
+    Dim down = Query("DeliveryMaster", "SELECT ID, SrcUniqueID, ToBranch, Address, WayBillID FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID")
+    Assert.Equal({9001, 9002}, down.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("SrcUniqueID"))))
+    Assert.Equal(DBNull.Value, down.Rows(0)("WayBillID"))
+    Assert.Equal("urgent", Scalar("DeliveryMaster", "SELECT RequestType FROM OrderDatas WHERE ID = 501"))
+    Assert.Equal("web owner", Scalar("DeliveryMaster", "SELECT Owner FROM OrderDatas WHERE ID = 501"))
+    Assert.Equal("A-501", Scalar("DeliveryMaster", "SELECT AlternateID FROM Orders WHERE ID = 501 AND IsResent = 1"))
+    Assert.InRange(Date.ParseExact(LocalParam("LastTransferReceipt"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-11), Now.AddMinutes(-9))
+
+    Dim up = Query("dm_web", "SELECT ToBranch, SrcUniqueID, WayBillID, Address FROM CallDeliveries WHERE UniqueID IN (8000, 8001)")
+    Assert.Equal(1, up.Rows.Count)
+    Assert.Equal(3, up.Rows(0)("ToBranch"))
+    Assert.Equal(7001, up.Rows(0)("WayBillID"))
+    Assert.Equal("local street", up.Rows(0)("Address"))
+    Assert.Equal("O'Neil", Scalar("dm_web", "SELECT CourierName FROM WayBills WHERE UniqueID = 7001"))
+    Assert.Equal("B-601", Scalar("dm_web", "SELECT AlternateID FROM Orders WHERE ID = 601"))
+    Assert.Equal("local owner", Scalar("dm_web", "SELECT Owner FROM OrderDatas WHERE ID = 601"))
+    Assert.Equal(nn.ToString, LocalParam("LastTransferSendID"))
+
+    ' A local edit of 9001 is newer than the web's change, 9002's older one is not: only 9002 follows the web.
+    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (1, @p0, 2, @p1), (1, @p2, 2, @p3)",
+          down.Rows(0)("ID"), Now, down.Rows(1)("ID"), Now.AddHours(-2))
+    Web("UPDATE CallDeliveries SET Address = 'changed on the web' WHERE SrcUniqueID IN (9001, 9002)")
+    dm.StartTransfer()
+    Assert.True(dm.ErrorText = "", dm.ErrorText)
+    Assert.Equal({"web street", "changed on the web"}, Query("DeliveryMaster", "SELECT Address FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    dm.Dispose()
+  End Sub
+
+  <Fact>
+  Public Sub ClosedTransferForwardsTheWayBillsOfDeliveriesPassedToBranchOneAfterItsMark()
+    ResetDatabases(Branch:=2)
+    UseSettings()
+    Dim before As Integer = LocalDelivery(8101, 8100, 1, LocalWayBill(7101, Now.AddMinutes(-5)), DBNull.Value, 3)
+    LocalDelivery(8201, 8200, 2, LocalWayBill(7201, Now.AddMinutes(-5)), DBNull.Value, 3)
+    Dim nn As Integer = LocalDelivery(8301, 8300, 1, LocalWayBill(7301, Now.AddMinutes(-5)), DBNull.Value, 3)
+    Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastTransferClosedID', @p0)", before.ToString)
+
+    Dim dm = InitializedImporter()
+    dm.ClosedTransfer()
+    Assert.True(dm.ErrorText = "", dm.ErrorText)
+    Assert.Equal({7301}, Query("dm_web", "SELECT UniqueID FROM WayBills").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+    Assert.Equal(nn.ToString, LocalParam("LastTransferClosedID"))
+    dm.Dispose()
+  End Sub
+
+End Class
