@@ -32,5 +32,5 @@ fi
 
 (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null || bash stubs/UpdateServer/start.sh /tmp/syncdm-ftp >$logs/ftp.log
 if ! (exec 3<>/dev/tcp/127.0.0.1/80) 2>/dev/null; then
-  nohup python3 -m http.server 80 --bind 127.0.0.1 --directory stubs/WebCheck >$logs/http.log 2>&1 &
+  nohup /usr/bin/python3 -m http.server 80 --bind 127.0.0.1 --directory stubs/WebCheck >$logs/http.log 2>&1 &
 fi
