@@ -197,6 +197,7 @@ Partial Public Class DatabaseImporter
                 dModifDate = CDate(reader.GetValue(4))
                 PCH("Check LogUpdate NN: " & iLogUpdateNN, True, False) : Application.DoEvents() : ShowLog()
 
+                QueryMySQL = ""
                 Select Case iOperationID
                     Case 1, 3
                         Select Case iTableID
