@@ -55,4 +55,26 @@ Public Class UpdateTests
     Next
   End Sub
 
+  <Fact>
+  Public Sub CheckNewVersionFromTheMenuReportsTheVersionAndFetchesANewerSyncDM()
+    ResetDatabases(Branch:=2)
+    WriteSettings()
+    LayOut({"SyncDM_1000000001.exe"}, {})
+    Dim hadTemp As Boolean = Directory.Exists(AppFolder & "Temp")
+    Dim form As SyncDM.frmMain = StartMainForm()
+    Try
+      form.CheckNewVersionToolStripMenuItem.PerformClick()
+      Assert.Equal("1000000000", Scalar("dm_web", "SELECT ParamValue FROM Param WHERE ParamName = 'SyncVersion002'"))
+      Assert.Equal("content of SyncDM_1000000001.exe", File.ReadAllText(AppFolder & "SyncDM_new.exe"))
+      Assert.Matches("(?s)Check new version for SyncDM\.exe\s.*New version SyncDM download complete!.*Check new version for LoaderDM\.exe.*Check new version other files", LogText())
+      Assert.DoesNotContain("rror", LogText())
+      Assert.False(SyncDM.IsError)
+    Finally
+      form.Dispose()
+      File.Delete(AppFolder & "SyncDM_new.exe")
+      File.Delete(UpdateFolder & "SyncDM_1000000001.exe")
+      If Not hadTemp Then Directory.Delete(AppFolder & "Temp")
+    End Try
+  End Sub
+
 End Class

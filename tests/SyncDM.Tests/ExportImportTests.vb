@@ -1,0 +1,93 @@
+Public Class ExportImportTests
+
+  Private Sub LogLocal(ByVal TableID As Integer, ByVal KeyValue As Integer, ByVal OperationID As Integer, Optional ByVal DaysAgo As Integer = 0)
+    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (@p0, @p1, @p2, NOW() - INTERVAL @p3 DAY)", TableID, KeyValue, OperationID, DaysAgo)
+  End Sub
+
+  Private Function Setting(ByVal Name As String) As String
+    Return CStr(Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
+  End Function
+
+  <Fact>
+  Public Sub StartExportSendsTheBranchsRowsAndDeletesThenTheCentersClientsAndNothingTwice()
+    ResetDatabases(Branch:=2)
+    UseSettings()
+    Local("INSERT INTO Orders (ID, Sent, BranchID, AlternateID) VALUES (1, NOW(), 2, 'A''1')")
+    Local("INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (1, 'Main St', 'o', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp')")
+    Local("INSERT INTO Couriers (ID, CourierName) VALUES (4, 'Bob')")
+    Local("INSERT INTO WayBills (ID, CourierID, CreateDate, BranchID, UniqueID) VALUES (3, 4, NOW(), 2, 2000003)")
+    Local("INSERT INTO CallDeliveries (ID, CallTime, Receiver, Address, Quantity, OrderID, Comments, WayBillID, UniqueID) VALUES (5, NOW(), 'Ann', 'Main St', '2', 1, '', 3, 2000005)")
+    LogLocal(4, 1, 4, DaysAgo:=10)
+    LogLocal(1, 5, 1) : LogLocal(3, 1, 1) : LogLocal(4, 1, 3) : LogLocal(5, 3, 1)
+    LogLocal(1, 7, 2) : LogLocal(5, 8, 2) : LogLocal(4, 9, 2) : LogLocal(1, 5, 4)
+    Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, UpdateDate) VALUES (4, 1, 2, NOW() - INTERVAL 40 DAY)")
+
+    Dim dm = InitializedImporter()
+    dm.StartExport()
+    Assert.Equal("", dm.ErrorText)
+    Assert.Equal("A'1", Scalar("dm_web", "SELECT AlternateID FROM Orders WHERE ID = 1 AND BranchID = 2"))
+    Assert.Equal("Main St", Scalar("dm_web", "SELECT Address FROM OrderDatas WHERE ID = 1"))
+    Assert.Equal("Bob", Scalar("dm_web", "SELECT CourierName FROM WayBills WHERE UniqueID = 2000003 AND BranchID = 2"))
+    Assert.Equal("Ann", Scalar("dm_web", "SELECT Receiver FROM CallDeliveries WHERE UniqueID = 2000005 AND WayBillID = 2000003 AND OrderID = 1"))
+    ' The deletes, with the branch's offset on CallDeliveries and WayBills keys, each once (the transfer
+    ' row after them sends nothing); the 40-day-old row is gone.
+    Assert.Equal({"1 2000007", "4 9", "5 2000008"}, Query("dm_web", "SELECT CONCAT(TableID, ' ', KeyValue) FROM LogUpdate WHERE OperationID = 2 ORDER BY TableID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    Assert.Equal(CStr(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate")), Setting("LastSendID"))
+    Assert.InRange(Date.ParseExact(Setting("LastSendTime"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-2), Now)
+    Assert.Equal(8L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM LogUpdate"))
+
+    dm.StartExport()
+    Assert.EndsWith("Not found new updates!", LogText().TrimEnd())
+    Assert.Equal(3L, Scalar("dm_web", "SELECT COUNT(*) FROM LogUpdate"))
+    dm.Dispose()
+
+    ' The center sends its clients, and only them.
+    ResetDatabases(Branch:=1)
+    Local("INSERT INTO Clients (ID, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email, ClientNum, ModifDate) VALUES (6, 'Acme', 1, 'cp', 'm', 't', 'city', 's', 'i', 'f', 'e', 66, NOW())")
+    Local("INSERT INTO Orders (ID, Sent, BranchID) VALUES (1, NOW(), 1)")
+    LogLocal(2, 6, 1) : LogLocal(4, 1, 1)
+    dm = InitializedImporter()
+    dm.StartExport()
+    dm.Dispose()
+    Assert.Equal("Acme", Scalar("dm_web", "SELECT ClientName FROM Clients WHERE ID = 6 AND ClientNum = 66"))
+    Assert.Equal(0L, Scalar("dm_web", "SELECT COUNT(*) FROM Orders"))
+  End Sub
+
+  <Fact>
+  Public Sub StartImportTakesWebDeletesAndAtABranchTheChangedClients()
+    ResetDatabases(Branch:=2)
+    UseSettings()
+    Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastReceiptTime', @p0)", Format(Now.AddDays(-1), "yyyyMMdd HH:mm:ss"))
+    Local("INSERT INTO Clients (ID, ClientName) VALUES (5, 'Old'), (6, 'Old'), (8, 'Old')")
+    Local("INSERT INTO Orders (ID, Sent, BranchID) VALUES (9, NOW(), 1)")
+    Local("INSERT INTO OrderDatas (ID) VALUES (9)")
+    Local("INSERT INTO CallDeliveries (UniqueID) VALUES (1000007)")
+    Local("INSERT INTO WayBills (BranchID, UniqueID) VALUES (1, 1000008)")
+    ' Deletions: client 5, client 6 before LastDeleteTime, and the center's order, delivery and waybill.
+    Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate, UpdateDate) VALUES (2, 5, 2, NOW(), NOW()), (2, 6, 2, NOW(), NOW() - INTERVAL 2 DAY), (4, 9, 2, NOW(), NOW()), (1, 1000007, 2, NOW(), NOW()), (5, 1000008, 2, NOW(), NOW())")
+    Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, Locked, Comments, ClientNum, ModifDate, UpdateDate) VALUES (7, 'New', 1, 0, NULL, 77, NOW(), NOW()), (8, 'Renamed', 1, 1, 'note', 88, NOW(), NOW()), (10, 'Stale', 1, 0, NULL, 10, NOW(), NOW() - INTERVAL 2 DAY)")
+
+    Dim dm = InitializedImporter()
+    dm.StartImport()
+    dm.Dispose()
+    Assert.Equal("", dm.ErrorText)
+    Assert.Equal({"6 Old", "7 New 77 -", "8 Renamed 88 note"}, Query("DeliveryMaster", "SELECT CONCAT_WS(' ', ID, ClientName, ClientNum, IF(ClientNum IS NULL, NULL, IFNULL(Comments, '-'))) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    Assert.Equal(1L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM Orders"))
+    For Each name In {"LastDeleteTime", "LastReceiptTime"}
+      Assert.InRange(Date.ParseExact(Setting(name), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-3), Now.AddMinutes(-2))
+    Next
+
+    ' The center takes every deletion but the clients', and no clients.
+    Local("UPDATE GlobalSettings SET Value = '1' WHERE Name = 'CurrentBranchID'")
+    Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) VALUES (2, 6, 2)")
+    Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, ClientNum) VALUES (11, 'Newer', 1, 11)")
+    dm = InitializedImporter()
+    dm.StartImport()
+    dm.Dispose()
+    For Each table In {"Orders", "OrderDatas", "CallDeliveries", "WayBills"}
+      Assert.Equal(0L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM " & table))
+    Next
+    Assert.Equal("6,7,8", Scalar("DeliveryMaster", "SELECT GROUP_CONCAT(ID ORDER BY ID) FROM Clients"))
+  End Sub
+
+End Class
