@@ -1,9 +1,5 @@
 Public Class CenterTests
 
-  Private Function LocalParam(ByVal Name As String) As Object
-    Return Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name)
-  End Function
-
   ''' <summary>The rows of a table as lines of their values joined by spaces, in the order given.</summary>
   Private Function Rows(ByVal Db As String, ByVal Columns As String, ByVal Table As String, ByVal Order As String) As String()
     Return Query(Db, "SELECT CONCAT_WS(' ', " & Columns & ") FROM " & Table & " ORDER BY " & Order).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray

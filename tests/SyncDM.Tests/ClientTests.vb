@@ -16,10 +16,6 @@ Public Class ClientTests
     Return Query(Db, "SELECT CONCAT_WS(' ', ID, ClientName, ModifDate, IsVisible) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray
   End Function
 
-  Private Function LocalParam(ByVal Name As String) As Object
-    Return Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name)
-  End Function
-
   <Fact>
   Public Sub CheckClientsAtABranchTakesTheWebClientsChangedSinceTheLastCheck()
     ResetDatabases(Branch:=2)

@@ -4,10 +4,6 @@ Public Class ExportImportTests
     Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (@p0, @p1, @p2, NOW() - INTERVAL @p3 DAY)", TableID, KeyValue, OperationID, DaysAgo)
   End Sub
 
-  Private Function Setting(ByVal Name As String) As String
-    Return CStr(Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
-  End Function
-
   <Fact>
   Public Sub StartExportSendsTheBranchsRowsAndDeletesThenTheCentersClientsAndNothingTwice()
     ResetDatabases(Branch:=2)
@@ -32,8 +28,8 @@ Public Class ExportImportTests
     ' The deletes, with the branch's offset on CallDeliveries and WayBills keys, each once (the transfer
     ' row after them sends nothing); the 40-day-old row is gone.
     Assert.Equal({"1 2000007", "4 9", "5 2000008"}, Query("dm_web", "SELECT CONCAT(TableID, ' ', KeyValue) FROM LogUpdate WHERE OperationID = 2 ORDER BY TableID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
-    Assert.Equal(CStr(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate")), Setting("LastSendID"))
-    Assert.InRange(Date.ParseExact(Setting("LastSendTime"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-2), Now)
+    Assert.Equal(CStr(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate")), LocalParam("LastSendID"))
+    Assert.InRange(Date.ParseExact(LocalParam("LastSendTime"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-2), Now)
     Assert.Equal(8L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM LogUpdate"))
 
     dm.StartExport()
@@ -74,7 +70,7 @@ Public Class ExportImportTests
     Assert.Equal({"6 Old", "7 New 77 -", "8 Renamed 88 note"}, Query("DeliveryMaster", "SELECT CONCAT_WS(' ', ID, ClientName, ClientNum, IF(ClientNum IS NULL, NULL, IFNULL(Comments, '-'))) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     Assert.Equal(1L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM Orders"))
     For Each name In {"LastDeleteTime", "LastReceiptTime"}
-      Assert.InRange(Date.ParseExact(Setting(name), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-3), Now.AddMinutes(-2))
+      Assert.InRange(Date.ParseExact(LocalParam(name), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-3), Now.AddMinutes(-2))
     Next
 
     ' The center takes every deletion but the clients', and no clients.

@@ -5,11 +5,10 @@ Public Class SynchroPassTests
     ResetDatabases(Branch:=1)
     WriteSettings()
     ' An update server holding only this SyncDM's own version: the version checks find nothing new.
-    Dim updates As String = "/tmp/syncdm-ftp/synchrocm_ftp2/updates.example/htdocs/software/SyncDM/"
-    For Each f In Directory.GetFiles(updates)
+    For Each f In Directory.GetFiles(UpdateFolder)
       File.Delete(f)
     Next
-    File.WriteAllText(updates & "SyncDM_1000000000.exe", "this version")
+    File.WriteAllText(UpdateFolder & "SyncDM_1000000000.exe", "this version")
     Dim form As SyncDM.frmMain = StartMainForm()
     Try
       form.SynchroNowToolStripMenuItem.PerformClick()
@@ -34,7 +33,7 @@ Public Class SynchroPassTests
       Assert.False(form.RemoveOldInternetOrdersToolStripMenuItem.Available)
     Finally
       form.Dispose()
-      File.Delete(updates & "SyncDM_1000000000.exe")
+      File.Delete(UpdateFolder & "SyncDM_1000000000.exe")
     End Try
   End Sub
 

@@ -8,6 +8,9 @@ Imports SyncDM.DataImport
 ''' </summary>
 Public Module TestEnv
 
+  ''' <summary>The folder the update server's stand-in serves as the code's update path.</summary>
+  Public Const UpdateFolder As String = "/tmp/syncdm-ftp/synchrocm_ftp2/updates.example/htdocs/software/SyncDM/"
+
   ''' <summary>MariaDB's and the SQL Server stand-in's ports, when not 3306 and 1433.</summary>
   Private ReadOnly MariaPort As String = Environment.GetEnvironmentVariable("SYNCDM_MARIADB_PORT")
   Private ReadOnly SqlPort As String = Environment.GetEnvironmentVariable("SYNCDM_SQL_PORT")
@@ -63,6 +66,11 @@ Public Module TestEnv
   Public Sub Local(ByVal Sql As String, ParamArray Args As Object())
     Query("DeliveryMaster", Sql, Args)
   End Sub
+
+  ''' <summary>A value of the local GlobalSettings, where SyncDM keeps its marks.</summary>
+  Public Function LocalParam(ByVal Name As String) As String
+    Return CStr(Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
+  End Function
 
   ''' <summary>
   ''' Empties every table of the three databases, then makes this installation the given branch

@@ -22,10 +22,6 @@ Public Class TransferTests
     Return CInt(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate"))
   End Function
 
-  Private Shared Function LocalParam(ByVal Name As String) As String
-    Return CStr(Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
-  End Function
-
   <Fact>
   Public Sub StartTransferTakesDeliveriesForThisBranchWithTheirOrderAndSendsLocalTransfersUp()
     ResetDatabases(Branch:=2)

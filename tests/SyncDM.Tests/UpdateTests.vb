@@ -2,9 +2,6 @@ Imports SyncDM.DataImport
 
 Public Class UpdateTests
 
-  ''' <summary>The folder the update server's stand-in serves as the code's update path.</summary>
-  Private Const UpdateFolder As String = "/tmp/syncdm-ftp/synchrocm_ftp2/updates.example/htdocs/software/SyncDM/"
-
   Private ReadOnly AppFolder As String = SyncDM.CommonNET.AppDir()
 
   ''' <summary>Files on the server, named Name_version.ext; the local ones beside the program.</summary>
