@@ -28,7 +28,8 @@ Public Class TransferTests
     UseSettings()
     Web("INSERT INTO TblBlanks (Id, BranchId, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone, RequestType, Sent, AlternateID) " &
         "VALUES (501, 1, 'a', 'blank owner', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp', 'urgent', @p0, 'A-501')", Now.Date)
-    Web("INSERT INTO Orders (ID, Sent, ProjectID, AlternateID, BranchID) VALUES (501, @p0, 0, 'A-501', 1)", Now.Date)
+    ' The web order has no AlternateID: the local one, first taken from TblBlanks, follows it to NULL.
+    Web("INSERT INTO Orders (ID, Sent, ProjectID, AlternateID, BranchID) VALUES (501, @p0, 0, NULL, 1)", Now.Date)
     Web("INSERT INTO OrderDatas (ID, Address, Owner) VALUES (501, 'order street', 'web owner')")
     WebDelivery(9001, 2, Now.AddHours(-1))
     WebDelivery(9002, 2, Now.AddHours(-1))
@@ -51,7 +52,7 @@ Public Class TransferTests
     Assert.Equal(DBNull.Value, down.Rows(0)("WayBillID"))
     Assert.Equal("urgent", Scalar("DeliveryMaster", "SELECT RequestType FROM OrderDatas WHERE ID = 501"))
     Assert.Equal("web owner", Scalar("DeliveryMaster", "SELECT Owner FROM OrderDatas WHERE ID = 501"))
-    Assert.Equal("A-501", Scalar("DeliveryMaster", "SELECT AlternateID FROM Orders WHERE ID = 501 AND IsResent = 1"))
+    Assert.Equal(DBNull.Value, Scalar("DeliveryMaster", "SELECT AlternateID FROM Orders WHERE ID = 501 AND IsResent = 1"))
     Assert.InRange(Date.ParseExact(LocalParam("LastTransferReceipt"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-11), Now.AddMinutes(-9))
 
     Dim up = Query("dm_web", "SELECT ToBranch, SrcUniqueID, WayBillID, Address FROM CallDeliveries WHERE UniqueID IN (8000, 8001)")
