@@ -32,7 +32,7 @@ Public Class OldDocumentsTests
     Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM Orders"))
     Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM OrderDatas"))
     Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM WayBills"))
-    Assert.Equal("2", Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = 'KeepMonthDoc'"))
+    Assert.Equal("2", LocalParam("KeepMonthDoc"))
 
     dm.DeleteOldInternetDoc()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
