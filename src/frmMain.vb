@@ -138,6 +138,7 @@ Public Class frmMain
     Application.DoEvents()
 
     Application.Exit()
+    procExit()
   End Sub
 
   ''' <summary>

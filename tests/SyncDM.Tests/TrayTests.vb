@@ -27,22 +27,17 @@ Public Class TrayTests
   End Sub
 
   <Fact>
-  Public Sub ExitLogsHidesTheIconAndClosesEveryForm()
-    WriteSettings()
-    Dim form As SyncDM.frmMain = StartMainForm()
-    Try
-      form.LogToolStripMenuItem.PerformClick()
-      form.ExitToolStripMenuItem.PerformClick()
-      Assert.Contains("Exit programm!", LogText())
-      Assert.False(form.NotifyIconMain.Visible)
-      Assert.True(form.IsDisposed)
-      ' Application.Exit ends the program by closing the forms still open.
-      Assert.True(SyncDM.frmLog1.IsDisposed)
-    Finally
-      SyncDM.PauseWork = False
-      form.Dispose()
-      Application.DoEvents()
-    End Try
+  Public Sub ExitLogsHidesTheIconAndEndsTheProcessWithTheLogAndAboutWindowsOpen()
+    UseSettings()
+    File.Delete(SyncDM.PathAppData & "SyncDM_LogNum1.txt")
+    Dim probe As New ProcessStartInfo("mono", "ExitProbe.exe") With {.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory, .UseShellExecute = False, .RedirectStandardOutput = True}
+    Using p As Process = Process.Start(probe)
+      Dim ended As Boolean = p.WaitForExit(30000)
+      If Not ended Then p.Kill()
+      Assert.True(ended, "the program still runs after Exit")
+      Assert.Contains("Icon visible: False", p.StandardOutput.ReadToEnd())
+    End Using
+    Assert.Contains("Exit programm!", LogText())
   End Sub
 
   <Fact>
@@ -68,7 +63,9 @@ Public Class TrayTests
   Public Sub SynchroNowLiftsAPauseAndAFailedPassStillStartsTheCompanionOnce()
     Dim synchroCM As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/SynchroCM/bin/Debug/net48/SynchroCM.exe"))
     Assert.True(File.Exists(synchroCM), synchroCM)
-    Assert.Empty(Process.GetProcessesByName("SynchroCM"))
+    ' A SynchroCM already running (a user's) is neither counted nor stopped.
+    Dim others As Integer() = Process.GetProcessesByName("SynchroCM").Select(Function(p) p.Id).ToArray
+    Dim Started = Function() Process.GetProcessesByName("SynchroCM").Where(Function(p) Not others.Contains(p.Id))
     WriteSettings("MyPassword=wrong", "IsRestartSynchroCM=1", "PathSynchroCM=" & synchroCM)
     Dim form As SyncDM.frmMain = StartMainForm()
     Try
@@ -88,7 +85,7 @@ Public Class TrayTests
       ' The ErrorText of the failed Initialize, then "Error!", then the companion step.
       Assert.Matches("(?s)conMySQL\.Open\(\)\s+[^\n]*Access denied.*\d Error!\s+\S+ \S+ Check start SynchroCM!", LogText())
       Assert.Contains("Start SynchroCM - Ok!", LogText())
-      Assert.Single(Process.GetProcessesByName("SynchroCM"))
+      Assert.Single(Started())
 
       ' The timer's next pass finds it running and starts no second one.
       form.TimerSynchro.Interval = 10
@@ -99,10 +96,10 @@ Public Class TrayTests
       Loop
       form.TimerSynchro.Enabled = False
       Assert.Matches("\d SynchroCM - Ok!", LogText())
-      Assert.Single(Process.GetProcessesByName("SynchroCM"))
+      Assert.Single(Started())
     Finally
       form.Dispose()
-      For Each p As Process In Process.GetProcessesByName("SynchroCM")
+      For Each p As Process In Started()
         p.Kill()
       Next
     End Try
