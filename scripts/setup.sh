@@ -11,7 +11,8 @@ need=()
 command -v mono >/dev/null || need+=(mono-complete)
 command -v mariadbd >/dev/null || need+=(mariadb-server)
 command -v Xvfb >/dev/null || need+=(xvfb)
-python3 -c 'import pyftpdlib' 2>/dev/null || /usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null || need+=(python3-pyftpdlib)
+# The FTP stand-in runs Debian's /usr/bin/python3.
+/usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null || need+=(python3-pyftpdlib)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null

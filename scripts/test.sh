@@ -4,6 +4,8 @@ set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 cd "$root"
 bash scripts/setup.sh
+# The tests' own databases (tests/SyncDM.Tests/TestEnv.vb names them), made anew.
+bash scripts/servers.sh dm_web_test DeliveryMasterTest CopyMasterTest
 export MONO_IOMAP=all
 # The tests keep their settings and logs apart from a user's.
 export XDG_CONFIG_HOME=/tmp/syncdm-test-config

@@ -32,6 +32,7 @@ Public Class frmSettings
       If TypeOf c Is CheckBox Then CommonNET.SetParamINI(c.Name, IIf(CType(c, CheckBox).Checked, "1", "0"))
     Next
     procSetup()
+    frmMain.TimerSynchro.Interval = SynchroTimeM * 60000
     Me.Close()
   End Sub
 

@@ -1,4 +1,11 @@
 Public Class CenterTests
+  Implements IDisposable
+
+  ''' <summary>The web databases that the CRM jobs are named for go after each test.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    Query(WebBase, "DROP DATABASE IF EXISTS cyrovik_cm")
+    Query(WebBase, "DROP DATABASE IF EXISTS hhaifa_cm")
+  End Sub
 
   ''' <summary>The rows of a table as lines of their values joined by spaces, in the order given.</summary>
   Private Function Rows(ByVal Db As String, ByVal Columns As String, ByVal Table As String, ByVal Order As String) As String()
@@ -16,7 +23,7 @@ Public Class CenterTests
     Local("INSERT INTO Clients (ID, ClientNum) VALUES (7, 500)")
     Local("INSERT INTO Orders (ID, CustomerID, Sent, BranchID) VALUES (20, 7, NOW(), 1), (21, 7, NOW(), 1)")
     Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) VALUES (4, 20, 1), (4, 21, 2)")
-    Query("CopyMaster", "INSERT INTO Clients (ClientID, ClientNum) VALUES (70, 500), (80, 501)")
+    Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum) VALUES (70, 500), (80, 501)")
   End Sub
 
   <Fact>
@@ -24,8 +31,8 @@ Public Class CenterTests
     ResetDatabases(Branch:=1)
     UseSettings("IsImportClientsFromCM=1")
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastCheckClientsDM', '20230101 00:00:00'), ('LastCheckLocClientsDM', '20230101 00:00:00')")
-    SeedOrders("dm_web")
-    Query("CopyMaster", "INSERT INTO ClientsDM (ID, ClientID, UpdateDate) VALUES (11, 99, '2000-01-01'), (13, 99, '2100-01-01')")
+    SeedOrders(WebBase)
+    Query(CopyMasterBase, "INSERT INTO ClientsDM (ID, ClientID, UpdateDate) VALUES (11, 99, '2000-01-01'), (13, 99, '2100-01-01')")
     Dim dm = InitializedImporter()
     dm.ReceiptClientsDM()
     dm.ReceiptLocClientsDM()
@@ -33,7 +40,7 @@ Public Class CenterTests
     dm.Dispose()
     ' A new link takes the code's fixed date; 11 is older and follows, 13 is newer and stays; 12 and 21 are left out.
     Assert.Equal({"10 70 2016-11-07 13:26:00", "11 80 now", "13 99 2100-01-01 00:00:00", "20 70 2016-11-07 13:26:00"},
-                 Rows("CopyMaster", "ID, ClientID, IF(ABS(TIMESTAMPDIFF(MINUTE, UpdateDate, NOW())) < 5, 'now', UpdateDate)", "ClientsDM", "ID"))
+                 Rows(CopyMasterBase, "ID, ClientID, IF(ABS(TIMESTAMPDIFF(MINUTE, UpdateDate, NOW())) < 5, 'now', UpdateDate)", "ClientsDM", "ID"))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckClientsDM"))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckLocClientsDM"))
   End Sub
@@ -43,11 +50,11 @@ Public Class CenterTests
     ResetDatabases(Branch:=1)
     ResetWebDatabase("cyrovik_cm")
     UseSettings("MyBaseName=cyrovik_cm", "IsExportArchitectToWeb=1")
-    Query("CopyMaster", "INSERT INTO Clients (ClientID, ClientNum, ClientType, IdentityNumber, IdentityNumberAdd, StartDate) VALUES (1, 11, 1, 111, 1, '2022-03-01'), (2, 12, 2, 222, 2, '2022-03-01')")
-    Query("CopyMaster", "INSERT INTO Projects (ProjectID, ProjectName) VALUES (5, 'Tower')")
-    Query("CopyMaster", "INSERT INTO Orders (OrderNum, ProjectID, ClientID, ConsultantID, OrderDate) VALUES (900, 5, 1, 2, '2023-05-10'), (901, 6, 1, NULL, '2023-06-01')")
-    Query("CopyMaster", "INSERT INTO TblBlanks (ID, ArchitectID, Client, Telephone, Email) VALUES (900, 2, 'Dana', '03', 'd@x')")
-    Query("CopyMaster", "INSERT INTO Contacts (ContactID, ClientID, ContactName, Telephone, Mobile, EMail) VALUES (30, 1, 'Ann', '1', '2', 'a@x'), (32, 2, 'Bob', '3', '4', 'b@x')")
+    Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum, ClientType, IdentityNumber, IdentityNumberAdd, StartDate) VALUES (1, 11, 1, 111, 1, '2022-03-01'), (2, 12, 2, 222, 2, '2022-03-01')")
+    Query(CopyMasterBase, "INSERT INTO Projects (ProjectID, ProjectName) VALUES (5, 'Tower')")
+    Query(CopyMasterBase, "INSERT INTO Orders (OrderNum, ProjectID, ClientID, ConsultantID, OrderDate) VALUES (900, 5, 1, 2, '2023-05-10'), (901, 6, 1, NULL, '2023-06-01')")
+    Query(CopyMasterBase, "INSERT INTO TblBlanks (ID, ArchitectID, Client, Telephone, Email) VALUES (900, 2, 'Dana', '03', 'd@x')")
+    Query(CopyMasterBase, "INSERT INTO Contacts (ContactID, ClientID, ContactName, Telephone, Mobile, EMail) VALUES (30, 1, 'Ann', '1', '2', 'a@x'), (32, 2, 'Bob', '3', '4', 'b@x')")
     ' Rows from an earlier run: project 5 and client 1 with an older LastDate, contact 30 renamed since, 31 gone.
     Local("INSERT INTO ProjectsCM (ProjectID, ProjectName, ClientID, LastDate) VALUES (5, 'Tower', 1, '2023-01-01')")
     Local("INSERT INTO ClientsCM (ClientID, ClientNum, IdentityNumber, IdentityNumberAdd, LastDate) VALUES (1, 11, 100, 1, '2023-01-01')")
@@ -56,10 +63,10 @@ Public Class CenterTests
     dm.SynchroFromCM()
     Assert.Equal("", dm.ErrorText)
     dm.Dispose()
-    Assert.Equal({"5 Tower 1 2023-05-10 00:00:00", "6 כללי 1 2023-06-01 00:00:00"}, Rows("DeliveryMaster", "ProjectID, ProjectName, ClientID, LastDate", "ProjectsCM", "ProjectID"))
-    Assert.Equal({"1 11 111 1 2023-06-01 00:00:00", "2 12 222 2 2023-05-10 00:00:00"}, Rows("DeliveryMaster", "ClientID, ClientNum, IdentityNumber, IdentityNumberAdd, LastDate", "ClientsCM", "ClientID"))
-    Assert.Equal({"30 1 Ann 1 2 a@x 1", "31 1 Gone    2", "32 2 Bob 3 4 b@x 1"}, Rows("DeliveryMaster", "ContactID, ClientID, ContactName, Telephone, Mobile, EMail, State", "ContactsCM", "ContactID"))
-    Assert.Equal({"5 1 2 0 Dana 03 d@x 2023-05-10 00:00:00"}, Rows("DeliveryMaster", "ProjectID, ClientID, ArchitectID, ContactID, ContactName, Telephone, EMail, LastDate", "ConsultantsArch", "ConsultantID"))
+    Assert.Equal({"5 Tower 1 2023-05-10 00:00:00", "6 כללי 1 2023-06-01 00:00:00"}, Rows(LocalBase, "ProjectID, ProjectName, ClientID, LastDate", "ProjectsCM", "ProjectID"))
+    Assert.Equal({"1 11 111 1 2023-06-01 00:00:00", "2 12 222 2 2023-05-10 00:00:00"}, Rows(LocalBase, "ClientID, ClientNum, IdentityNumber, IdentityNumberAdd, LastDate", "ClientsCM", "ClientID"))
+    Assert.Equal({"30 1 Ann 1 2 a@x 1", "31 1 Gone    2", "32 2 Bob 3 4 b@x 1"}, Rows(LocalBase, "ContactID, ClientID, ContactName, Telephone, Mobile, EMail, State", "ContactsCM", "ContactID"))
+    Assert.Equal({"5 1 2 0 Dana 03 d@x 2023-05-10 00:00:00"}, Rows(LocalBase, "ProjectID, ClientID, ArchitectID, ContactID, ContactName, Telephone, EMail, LastDate", "ConsultantsArch", "ConsultantID"))
     Assert.NotNull(LocalParam("LastImportArchitect"))
   End Sub
 
@@ -93,7 +100,7 @@ Public Class CenterTests
     UseSettings("MyBaseName=cyrovik_cm", "IsImportClientsFromCM=0", "IsExportArchitectToWeb=0")
     File.Delete(SyncDM.PathAppData & "SyncDM_LogNum1.txt")
     SeedOrders("cyrovik_cm")
-    Query("CopyMaster", "INSERT INTO Orders (OrderNum, ProjectID, ClientID, OrderDate) VALUES (900, 5, 70, NOW())")
+    Query(CopyMasterBase, "INSERT INTO Orders (OrderNum, ProjectID, ClientID, OrderDate) VALUES (900, 5, 70, NOW())")
     Dim dm = InitializedImporter()
     dm.ReceiptClientsDM()
     dm.ReceiptLocClientsDM()
@@ -103,8 +110,8 @@ Public Class CenterTests
     Assert.Contains("ReceiptClientsDM IsCenter:1 IsImportClientsFromCM:0", LogText())
     Assert.Contains("ReceiptLocClientsDM IsCenter:1 IsImportClientsFromCM:0", LogText())
     Assert.Contains("Skip ExportArchitectToWeb IsCenter:1 ExportArchitectToWeb:0", LogText())
-    Assert.Equal(0L, Scalar("CopyMaster", "SELECT COUNT(*) FROM ClientsDM"))
-    Assert.Equal(0L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM ProjectsCM"))
+    Assert.Equal(0L, Scalar(CopyMasterBase, "SELECT COUNT(*) FROM ClientsDM"))
+    Assert.Equal(0L, Scalar(LocalBase, "SELECT COUNT(*) FROM ProjectsCM"))
     Assert.Null(LocalParam("LastCheckClientsDM"))
   End Sub
 

@@ -8,7 +8,7 @@ Public Class ClientTests
 
   ''' <summary>A client of the CopyMaster database.</summary>
   Private Sub CMClient(ByVal ClientNum As Integer, ByVal Name As String, ByVal ModifDate As String)
-    Query("CopyMaster", "INSERT INTO Clients (ClientNum, ClientName, Boss, Telephone, City, Street, IndexCode, Fax, Email, ModifDate) VALUES (@p0, @p1, '', '', '', '', '', '', '', @p2)", ClientNum, Name, ModifDate)
+    Query(CopyMasterBase, "INSERT INTO Clients (ClientNum, ClientName, Boss, Telephone, City, Street, IndexCode, Fax, Email, ModifDate) VALUES (@p0, @p1, '', '', '', '', '', '', '', @p2)", ClientNum, Name, ModifDate)
   End Sub
 
   ''' <summary>ID, name, ModifDate and IsVisible of each client, as "1 name 2024-01-01 10:00:00 1", by ID.</summary>
@@ -21,15 +21,15 @@ Public Class ClientTests
     ResetDatabases(Branch:=2)
     UseSettings()
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastCheckClients', '20230101 00:00:00')")
-    Client("DeliveryMaster", 1, "old", 100, "2024-01-01 10:00:00", 1)
-    Client("dm_web", 1, "changed", 100, "2024-02-01 10:00:00", 0)
-    Client("dm_web", 2, "new", 101, "2024-02-01 11:00:00", 1)
-    Client("dm_web", 3, "before the check", 102, "2024-02-01 12:00:00", 1, "2022-12-31 00:00:00")
+    Client(LocalBase, 1, "old", 100, "2024-01-01 10:00:00", 1)
+    Client(WebBase, 1, "changed", 100, "2024-02-01 10:00:00", 0)
+    Client(WebBase, 2, "new", 101, "2024-02-01 11:00:00", 1)
+    Client(WebBase, 3, "before the check", 102, "2024-02-01 12:00:00", 1, "2022-12-31 00:00:00")
     Dim dm = InitializedImporter()
     dm.CheckClients()
     Assert.Equal("", dm.ErrorText)
     dm.Dispose()
-    Assert.Equal({"1 changed 2024-02-01 10:00:00 0", "2 new 2024-02-01 11:00:00 1"}, Clients("DeliveryMaster"))
+    Assert.Equal({"1 changed 2024-02-01 10:00:00 0", "2 new 2024-02-01 11:00:00 1"}, Clients(LocalBase))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckClients"))
   End Sub
 
@@ -38,12 +38,12 @@ Public Class ClientTests
     ResetDatabases(Branch:=1)
     UseSettings("IsImportClientsFromCM=1")
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastCheckClients', '20230101 00:00:00')")
-    Client("DeliveryMaster", 1, "old", 100, "2024-01-01 10:00:00", 1)
-    Client("DeliveryMaster", 3, "gone from CM", 102, "2024-01-01 10:00:00", 1)
-    Client("DeliveryMaster", 4, "hidden", 103, "2024-01-01 10:00:00", 0)
-    Client("DeliveryMaster", 5, "unchanged", 104, "2024-01-01 10:00:00", 1, "2022-01-01 00:00:00")
+    Client(LocalBase, 1, "old", 100, "2024-01-01 10:00:00", 1)
+    Client(LocalBase, 3, "gone from CM", 102, "2024-01-01 10:00:00", 1)
+    Client(LocalBase, 4, "hidden", 103, "2024-01-01 10:00:00", 0)
+    Client(LocalBase, 5, "unchanged", 104, "2024-01-01 10:00:00", 1, "2022-01-01 00:00:00")
     ' A client whose Fax is NULL gives no statement for the web, and the others still go.
-    Client("DeliveryMaster", 2, "no fax", 105, "2024-01-01 10:00:00", 1)
+    Client(LocalBase, 2, "no fax", 105, "2024-01-01 10:00:00", 1)
     Local("UPDATE Clients SET Fax = NULL WHERE ID = 2")
     CMClient(105, "no fax", "2024-01-01 10:00:00")
     CMClient(100, "renamed in CM", "2024-03-01 10:00:00")
@@ -54,13 +54,13 @@ Public Class ClientTests
     dm.CheckClients()
     Assert.Equal("", dm.ErrorText)
     dm.Dispose()
-    Dim web As String() = Clients("dm_web")
+    Dim web As String() = Clients(WebBase)
     Assert.Equal(4, web.Length)
     Assert.Equal("1 renamed in CM 2024-03-01 10:00:00 1", web(0))
     Assert.Matches("^3 gone from CM \S+ \S+ 0$", web(1))
     Assert.Matches("^4 hidden \S+ \S+ 1$", web(2))
     Assert.Equal("6 new in CM 2024-03-01 11:00:00 1", web(3))
-    Assert.Equal(web.Concat({"2 no fax 2024-01-01 10:00:00 1", "5 unchanged 2024-01-01 10:00:00 1"}).OrderBy(Function(s) s), Clients("DeliveryMaster"))
+    Assert.Equal(web.Concat({"2 no fax 2024-01-01 10:00:00 1", "5 unchanged 2024-01-01 10:00:00 1"}).OrderBy(Function(s) s), Clients(LocalBase))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckClients"))
   End Sub
 
@@ -72,8 +72,8 @@ Public Class ClientTests
     For Each c In {"1 0 1 1 1", "2 0 1 2 1", "3 0 1 - -", "4 0 0 0 1", "5 0 1 0 0", "6 - - 0 1"}
       Dim f As String() = c.Split(" "c)
       Dim id As Integer = CInt(f(0))
-      If f(1) <> "-" Then Client("DeliveryMaster", id, "local " & id, id, "2024-01-01 10:00:0" & f(1), CInt(f(2)))
-      If f(3) <> "-" Then Client("dm_web", id, "web " & id, id, "2024-01-01 10:00:0" & f(3), CInt(f(4)))
+      If f(1) <> "-" Then Client(LocalBase, id, "local " & id, id, "2024-01-01 10:00:0" & f(1), CInt(f(2)))
+      If f(3) <> "-" Then Client(WebBase, id, "web " & id, id, "2024-01-01 10:00:0" & f(3), CInt(f(4)))
     Next
   End Sub
 
@@ -87,7 +87,7 @@ Public Class ClientTests
     Assert.Equal("", dm.ErrorText)
     dm.Dispose()
     Assert.Equal({"1 web 1 2024-01-01 10:00:01 1", "2 local 2 2024-01-01 10:00:00 1", "3 local 3 2024-01-01 10:00:00 1",
-                  "4 local 4 2024-01-01 10:00:00 0", "5 web 5 2024-01-01 10:00:00 1", "6 web 6 2024-01-01 10:00:00 1"}, Clients("dm_web"))
+                  "4 local 4 2024-01-01 10:00:00 0", "5 web 5 2024-01-01 10:00:00 1", "6 web 6 2024-01-01 10:00:00 1"}, Clients(WebBase))
     Assert.NotNull(LocalParam("LastCheckClients_FULL"))
   End Sub
 
@@ -104,7 +104,7 @@ Public Class ClientTests
     End Try
     Assert.Contains("Check Clients FULL finish!", LogText())
     Assert.Equal({"1 local 1 2024-01-01 10:00:00 1", "2 web 2 2024-01-01 10:00:02 1", "3 local 3 2024-01-01 10:00:00 0",
-                  "4 local 4 2024-01-01 10:00:00 1", "5 local 5 2024-01-01 10:00:00 0", "6 web 6 2024-01-01 10:00:00 1"}, Clients("DeliveryMaster"))
+                  "4 local 4 2024-01-01 10:00:00 1", "5 local 5 2024-01-01 10:00:00 0", "6 web 6 2024-01-01 10:00:00 1"}, Clients(LocalBase))
     Assert.NotNull(LocalParam("LastCheckClients_FULL"))
   End Sub
 

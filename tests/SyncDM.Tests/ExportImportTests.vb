@@ -21,20 +21,20 @@ Public Class ExportImportTests
     Dim dm = InitializedImporter()
     dm.StartExport()
     Assert.Equal("", dm.ErrorText)
-    Assert.Equal("A'1", Scalar("dm_web", "SELECT AlternateID FROM Orders WHERE ID = 1 AND BranchID = 2"))
-    Assert.Equal("Main St", Scalar("dm_web", "SELECT Address FROM OrderDatas WHERE ID = 1"))
-    Assert.Equal("Bob", Scalar("dm_web", "SELECT CourierName FROM WayBills WHERE UniqueID = 2000003 AND BranchID = 2"))
-    Assert.Equal("Ann", Scalar("dm_web", "SELECT Receiver FROM CallDeliveries WHERE UniqueID = 2000005 AND WayBillID = 2000003 AND OrderID = 1"))
+    Assert.Equal("A'1", Scalar(WebBase, "SELECT AlternateID FROM Orders WHERE ID = 1 AND BranchID = 2"))
+    Assert.Equal("Main St", Scalar(WebBase, "SELECT Address FROM OrderDatas WHERE ID = 1"))
+    Assert.Equal("Bob", Scalar(WebBase, "SELECT CourierName FROM WayBills WHERE UniqueID = 2000003 AND BranchID = 2"))
+    Assert.Equal("Ann", Scalar(WebBase, "SELECT Receiver FROM CallDeliveries WHERE UniqueID = 2000005 AND WayBillID = 2000003 AND OrderID = 1"))
     ' The deletes, with the branch's offset on CallDeliveries and WayBills keys, each once (the transfer
     ' row after them sends nothing); the 40-day-old row is gone.
-    Assert.Equal({"1 2000007", "4 9", "5 2000008"}, Query("dm_web", "SELECT CONCAT(TableID, ' ', KeyValue) FROM LogUpdate WHERE OperationID = 2 ORDER BY TableID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
-    Assert.Equal(CStr(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate")), LocalParam("LastSendID"))
+    Assert.Equal({"1 2000007", "4 9", "5 2000008"}, Query(WebBase, "SELECT CONCAT(TableID, ' ', KeyValue) FROM LogUpdate WHERE OperationID = 2 ORDER BY TableID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    Assert.Equal(CStr(Scalar(LocalBase, "SELECT MAX(NN) FROM LogUpdate")), LocalParam("LastSendID"))
     Assert.InRange(Date.ParseExact(LocalParam("LastSendTime"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-2), Now)
-    Assert.Equal(8L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM LogUpdate"))
+    Assert.Equal(8L, Scalar(LocalBase, "SELECT COUNT(*) FROM LogUpdate"))
 
     dm.StartExport()
     Assert.EndsWith("Not found new updates!", LogText().TrimEnd())
-    Assert.Equal(3L, Scalar("dm_web", "SELECT COUNT(*) FROM LogUpdate"))
+    Assert.Equal(3L, Scalar(WebBase, "SELECT COUNT(*) FROM LogUpdate"))
     dm.Dispose()
 
     ' The center sends its clients, and only them.
@@ -45,8 +45,8 @@ Public Class ExportImportTests
     dm = InitializedImporter()
     dm.StartExport()
     dm.Dispose()
-    Assert.Equal("Acme", Scalar("dm_web", "SELECT ClientName FROM Clients WHERE ID = 6 AND ClientNum = 66"))
-    Assert.Equal(0L, Scalar("dm_web", "SELECT COUNT(*) FROM Orders"))
+    Assert.Equal("Acme", Scalar(WebBase, "SELECT ClientName FROM Clients WHERE ID = 6 AND ClientNum = 66"))
+    Assert.Equal(0L, Scalar(WebBase, "SELECT COUNT(*) FROM Orders"))
   End Sub
 
   <Fact>
@@ -67,8 +67,8 @@ Public Class ExportImportTests
     dm.StartImport()
     dm.Dispose()
     Assert.Equal("", dm.ErrorText)
-    Assert.Equal({"6 Old", "7 New 77 -", "8 Renamed 88 note"}, Query("DeliveryMaster", "SELECT CONCAT_WS(' ', ID, ClientName, ClientNum, IF(ClientNum IS NULL, NULL, IFNULL(Comments, '-'))) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
-    Assert.Equal(1L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM Orders"))
+    Assert.Equal({"6 Old", "7 New 77 -", "8 Renamed 88 note"}, Query(LocalBase, "SELECT CONCAT_WS(' ', ID, ClientName, ClientNum, IF(ClientNum IS NULL, NULL, IFNULL(Comments, '-'))) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    Assert.Equal(1L, Scalar(LocalBase, "SELECT COUNT(*) FROM Orders"))
     For Each name In {"LastDeleteTime", "LastReceiptTime"}
       Assert.InRange(Date.ParseExact(LocalParam(name), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-3), Now.AddMinutes(-2))
     Next
@@ -81,9 +81,9 @@ Public Class ExportImportTests
     dm.StartImport()
     dm.Dispose()
     For Each table In {"Orders", "OrderDatas", "CallDeliveries", "WayBills"}
-      Assert.Equal(0L, Scalar("DeliveryMaster", "SELECT COUNT(*) FROM " & table))
+      Assert.Equal(0L, Scalar(LocalBase, "SELECT COUNT(*) FROM " & table))
     Next
-    Assert.Equal("6,7,8", Scalar("DeliveryMaster", "SELECT GROUP_CONCAT(ID ORDER BY ID) FROM Clients"))
+    Assert.Equal("6,7,8", Scalar(LocalBase, "SELECT GROUP_CONCAT(ID ORDER BY ID) FROM Clients"))
   End Sub
 
 End Class

@@ -23,6 +23,7 @@ Public Class FormsTests
       settings.PanelSettings.Controls("SynchroTimeM").Text = "9"
       settings.btnSave.PerformClick()
       Assert.Equal(9, SyncDM.SynchroTimeM)
+      Assert.Equal(9 * 60000, form.TimerSynchro.Interval)
       Assert.True(settings.IsDisposed)
     Finally
       form.Dispose()

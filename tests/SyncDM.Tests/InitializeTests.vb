@@ -10,13 +10,13 @@ Public Class InitializeTests
     Assert.Equal(3, SyncDM.Branch)
     Assert.Equal("3", SyncDM.CommonNET.GetParamINI("Branch", ""))
     Assert.False(SyncDM.IsCenter)
-    Assert.NotNull(Scalar("dm_web", "SELECT ParamValue FROM Param WHERE ParamName = 'LastSyncDM3'"))
-    Assert.Null(Scalar("dm_web", "SELECT ParamValue FROM Param WHERE ParamName = 'LastSyncDM'"))
+    Assert.NotNull(Scalar(WebBase, "SELECT ParamValue FROM Param WHERE ParamName = 'LastSyncDM3'"))
+    Assert.Null(Scalar(WebBase, "SELECT ParamValue FROM Param WHERE ParamName = 'LastSyncDM'"))
 
     ResetDatabases(Branch:=1)
     InitializedImporter().Dispose()
     Assert.True(SyncDM.IsCenter)
-    Assert.NotNull(Scalar("dm_web", "SELECT ParamValue FROM Param WHERE ParamName = 'LastSyncDM'"))
+    Assert.NotNull(Scalar(WebBase, "SELECT ParamValue FROM Param WHERE ParamName = 'LastSyncDM'"))
   End Sub
 
   <Fact>

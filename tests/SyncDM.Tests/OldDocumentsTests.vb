@@ -28,19 +28,19 @@ Public Class OldDocumentsTests
 
     Dim dm = InitializedImporter()
     dm.DeleteOldLocalDoc()
-    Assert.Equal({3}, Ids("DeliveryMaster", "SELECT ID FROM CallDeliveries"))
-    Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM Orders"))
-    Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM OrderDatas"))
-    Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM WayBills"))
+    Assert.Equal({3}, Ids(LocalBase, "SELECT ID FROM CallDeliveries"))
+    Assert.Equal({2}, Ids(LocalBase, "SELECT ID FROM Orders"))
+    Assert.Equal({2}, Ids(LocalBase, "SELECT ID FROM OrderDatas"))
+    Assert.Equal({2}, Ids(LocalBase, "SELECT ID FROM WayBills"))
     Assert.Equal("2", LocalParam("KeepMonthDoc"))
 
     dm.DeleteOldInternetDoc()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
-    Assert.Equal({2, 3}, Ids("dm_web", "SELECT ID FROM CallDeliveries ORDER BY ID"))
-    Assert.Equal({2}, Ids("dm_web", "SELECT ID FROM Orders"))
-    Assert.Equal({2}, Ids("dm_web", "SELECT ID FROM OrderDatas"))
+    Assert.Equal({2, 3}, Ids(WebBase, "SELECT ID FROM CallDeliveries ORDER BY ID"))
+    Assert.Equal({2}, Ids(WebBase, "SELECT ID FROM Orders"))
+    Assert.Equal({2}, Ids(WebBase, "SELECT ID FROM OrderDatas"))
     ' 11 is old, though a delivery points to it; 13 is recent, but its only delivery went.
-    Assert.Equal({12}, Ids("dm_web", "SELECT UniqueID FROM WayBills"))
+    Assert.Equal({12}, Ids(WebBase, "SELECT UniqueID FROM WayBills"))
     dm.Dispose()
   End Sub
 
@@ -52,10 +52,10 @@ Public Class OldDocumentsTests
     Dim dm = InitializedImporter()
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('KeepMonthDoc', '13')")
     dm.DeleteOldLocalDoc()
-    Assert.Equal({2}, Ids("DeliveryMaster", "SELECT ID FROM Orders"))
+    Assert.Equal({2}, Ids(LocalBase, "SELECT ID FROM Orders"))
     Local("UPDATE GlobalSettings SET Value = '0' WHERE Name = 'KeepMonthDoc'")
     dm.DeleteOldInternetDoc()
-    Assert.Equal({2}, Ids("dm_web", "SELECT ID FROM Orders"))
+    Assert.Equal({2}, Ids(WebBase, "SELECT ID FROM Orders"))
     dm.Dispose()
   End Sub
 
@@ -77,8 +77,8 @@ Public Class OldDocumentsTests
         form.RemoveOldLocalOrdersToolStripMenuItem.PerformClick()
         form.RemoveOldInternetOrdersToolStripMenuItem.PerformClick()
         Dim kept = If(branch = 1, {2}, {1, 2})
-        Assert.Equal(kept, Ids("DeliveryMaster", "SELECT ID FROM Orders ORDER BY ID"))
-        Assert.Equal(kept, Ids("dm_web", "SELECT ID FROM Orders ORDER BY ID"))
+        Assert.Equal(kept, Ids(LocalBase, "SELECT ID FROM Orders ORDER BY ID"))
+        Assert.Equal(kept, Ids(WebBase, "SELECT ID FROM Orders ORDER BY ID"))
         If branch = 2 Then
           Assert.Contains("Remove old orders on Local Server. IsCenter = False", LogText())
           Assert.Contains("Remove old orders on Internet Server. IsCenter = False", LogText())

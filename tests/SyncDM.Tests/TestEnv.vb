@@ -3,10 +3,13 @@ Imports SyncDM.DataImport
 
 ''' <summary>
 ''' What the tests share: a settings file that points SyncDM at this machine's servers, and rows
-''' seeded and read straight on MariaDB, which holds the web database (dm_web) and the databases
-''' behind the SQL Server stand-in (DeliveryMaster, CopyMaster).
+''' seeded and read straight on MariaDB, which holds the tests' own web database and the databases
+''' behind the SQL Server stand-in, apart from the ones a user's run works on.
 ''' </summary>
 Public Module TestEnv
+
+  ''' <summary>The tests' databases, made and loaded with the schemas by scripts/test.sh.</summary>
+  Public Const WebBase As String = "dm_web_test", LocalBase As String = "DeliveryMasterTest", CopyMasterBase As String = "CopyMasterTest"
 
   ''' <summary>The folder the update server's stand-in serves as the code's update path.</summary>
   Public Const UpdateFolder As String = "/tmp/syncdm-ftp/synchrocm_ftp2/updates.example/htdocs/software/SyncDM/"
@@ -16,8 +19,8 @@ Public Module TestEnv
   Private ReadOnly SqlPort As String = Environment.GetEnvironmentVariable("SYNCDM_SQL_PORT")
 
   Public ReadOnly BaseSettings As String() = {
-    "MSServerName=127.0.0.1" & If(SqlPort Is Nothing, "", "," & SqlPort), "MSLogin=dm_user", "MSPassword=dm_pass", "MSBaseName=DeliveryMaster",
-    "MyServerName=127.0.0.1" & If(MariaPort Is Nothing, "", ";Port=" & MariaPort), "MyLogin=dm_web", "MyPassword=dm_web_pass", "MyBaseName=dm_web",
+    "MSServerName=127.0.0.1" & If(SqlPort Is Nothing, "", "," & SqlPort), "MSLogin=dm_user", "MSPassword=dm_pass", "MSBaseName=" & LocalBase, "CopyMasterBaseName=" & CopyMasterBase,
+    "MyServerName=127.0.0.1" & If(MariaPort Is Nothing, "", ";Port=" & MariaPort), "MyLogin=dm_web", "MyPassword=dm_web_pass", "MyBaseName=" & WebBase,
     "SynchroTimeM=5", "PathSynchroCM=", "IsRestartSynchroCM=0", "IsUpdateSynchronizationStatusWEB=1"}
 
   ''' <summary>
@@ -60,16 +63,16 @@ Public Module TestEnv
   End Function
 
   Public Sub Web(ByVal Sql As String, ParamArray Args As Object())
-    Query("dm_web", Sql, Args)
+    Query(WebBase, Sql, Args)
   End Sub
 
   Public Sub Local(ByVal Sql As String, ParamArray Args As Object())
-    Query("DeliveryMaster", Sql, Args)
+    Query(LocalBase, Sql, Args)
   End Sub
 
   ''' <summary>A value of the local GlobalSettings, where SyncDM keeps its marks.</summary>
   Public Function LocalParam(ByVal Name As String) As String
-    Return CStr(Scalar("DeliveryMaster", "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
+    Return CStr(Scalar(LocalBase, "SELECT Value FROM GlobalSettings WHERE Name = @p0", Name))
   End Function
 
   ''' <summary>
@@ -77,7 +80,7 @@ Public Module TestEnv
   ''' (its CurrentBranchID in GlobalSettings), with branch 1 as the center in TblBranches.
   ''' </summary>
   Public Sub ResetDatabases(Optional ByVal Branch As Integer = 2)
-    For Each db In {"dm_web", "DeliveryMaster", "CopyMaster"}
+    For Each db In {WebBase, LocalBase, CopyMasterBase}
       For Each r As DataRow In Query(db, "SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = @p0 AND TABLE_TYPE = 'BASE TABLE'", db).Rows
         Query(db, "TRUNCATE TABLE `" & CStr(r(0)) & "`")
       Next
@@ -144,7 +147,7 @@ Public Module TestEnv
   ''' src/Schema/WebDatabase.sql when missing, then emptied, with the branches of ResetDatabases.
   ''' </summary>
   Public Sub ResetWebDatabase(ByVal Name As String)
-    Query("dm_web", "CREATE DATABASE IF NOT EXISTS `" & Name & "`")
+    Query(WebBase, "CREATE DATABASE IF NOT EXISTS `" & Name & "`")
     Query(Name, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/Schema/WebDatabase.sql")))
     For Each r As DataRow In Query(Name, "SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = @p0", Name).Rows
       Query(Name, "TRUNCATE TABLE `" & CStr(r(0)) & "`")

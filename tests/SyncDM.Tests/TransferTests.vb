@@ -9,7 +9,7 @@ Public Class TransferTests
   ''' <summary>A local waybill with its LogUpdate row (TableID 5); gives its ID.</summary>
   Private Shared Function LocalWayBill(ByVal UniqueID As Integer, ByVal ModifDate As Date) As Integer
     Local("INSERT INTO WayBills (CourierID, CreateDate, BranchID, UniqueID, CourierName) VALUES (3, @p0, 2, @p1, 'O''Neil')", Now.Date, UniqueID)
-    Dim id As Integer = CInt(Scalar("DeliveryMaster", "SELECT ID FROM WayBills WHERE UniqueID = @p0", UniqueID))
+    Dim id As Integer = CInt(Scalar(LocalBase, "SELECT ID FROM WayBills WHERE UniqueID = @p0", UniqueID))
     Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (5, @p0, 2, @p1)", id, ModifDate)
     Return id
   End Function
@@ -19,7 +19,7 @@ Public Class TransferTests
     Local("INSERT INTO CallDeliveries (CallTime, Address, Quantity, OrderID, Comments, WayBillID, UniqueID, ToBranch, SrcUniqueID) VALUES (@p0, 'local street', '1', @p1, '', @p2, @p3, @p4, @p5)",
           Now.Date, OrderID, WayBillID, UniqueID, ToBranch, SrcUniqueID)
     Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (1, LAST_INSERT_ID(), @p0, @p1)", OperationID, Now.AddMinutes(-5))
-    Return CInt(Scalar("DeliveryMaster", "SELECT MAX(NN) FROM LogUpdate"))
+    Return CInt(Scalar(LocalBase, "SELECT MAX(NN) FROM LogUpdate"))
   End Function
 
   <Fact>
@@ -47,22 +47,22 @@ Public Class TransferTests
     Dim dm = InitializedImporter()
     dm.StartTransfer()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
-    Dim down = Query("DeliveryMaster", "SELECT ID, SrcUniqueID, ToBranch, Address, WayBillID FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID")
+    Dim down = Query(LocalBase, "SELECT ID, SrcUniqueID, ToBranch, Address, WayBillID FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID")
     Assert.Equal({9001, 9002}, down.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("SrcUniqueID"))))
     Assert.Equal(DBNull.Value, down.Rows(0)("WayBillID"))
-    Assert.Equal("urgent", Scalar("DeliveryMaster", "SELECT RequestType FROM OrderDatas WHERE ID = 501"))
-    Assert.Equal("web owner", Scalar("DeliveryMaster", "SELECT Owner FROM OrderDatas WHERE ID = 501"))
-    Assert.Equal(DBNull.Value, Scalar("DeliveryMaster", "SELECT AlternateID FROM Orders WHERE ID = 501 AND IsResent = 1"))
+    Assert.Equal("urgent", Scalar(LocalBase, "SELECT RequestType FROM OrderDatas WHERE ID = 501"))
+    Assert.Equal("web owner", Scalar(LocalBase, "SELECT Owner FROM OrderDatas WHERE ID = 501"))
+    Assert.Equal(DBNull.Value, Scalar(LocalBase, "SELECT AlternateID FROM Orders WHERE ID = 501 AND IsResent = 1"))
     Assert.InRange(Date.ParseExact(LocalParam("LastTransferReceipt"), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-11), Now.AddMinutes(-9))
 
-    Dim up = Query("dm_web", "SELECT ToBranch, SrcUniqueID, WayBillID, Address FROM CallDeliveries WHERE UniqueID IN (8000, 8001)")
+    Dim up = Query(WebBase, "SELECT ToBranch, SrcUniqueID, WayBillID, Address FROM CallDeliveries WHERE UniqueID IN (8000, 8001)")
     Assert.Equal(1, up.Rows.Count)
     Assert.Equal(3, up.Rows(0)("ToBranch"))
     Assert.Equal(7001, up.Rows(0)("WayBillID"))
     Assert.Equal("local street", up.Rows(0)("Address"))
-    Assert.Equal("O'Neil", Scalar("dm_web", "SELECT CourierName FROM WayBills WHERE UniqueID = 7001"))
-    Assert.Equal("B-601", Scalar("dm_web", "SELECT AlternateID FROM Orders WHERE ID = 601"))
-    Assert.Equal("local owner", Scalar("dm_web", "SELECT Owner FROM OrderDatas WHERE ID = 601"))
+    Assert.Equal("O'Neil", Scalar(WebBase, "SELECT CourierName FROM WayBills WHERE UniqueID = 7001"))
+    Assert.Equal("B-601", Scalar(WebBase, "SELECT AlternateID FROM Orders WHERE ID = 601"))
+    Assert.Equal("local owner", Scalar(WebBase, "SELECT Owner FROM OrderDatas WHERE ID = 601"))
     Assert.Equal(nn.ToString, LocalParam("LastTransferSendID"))
 
     ' A local edit of 9001 is newer than the web's change, 9002's older one is not: only 9002 follows the web.
@@ -71,7 +71,7 @@ Public Class TransferTests
     Web("UPDATE CallDeliveries SET Address = 'changed on the web' WHERE SrcUniqueID IN (9001, 9002)")
     dm.StartTransfer()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
-    Assert.Equal({"web street", "changed on the web"}, Query("DeliveryMaster", "SELECT Address FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    Assert.Equal({"web street", "changed on the web"}, Query(LocalBase, "SELECT Address FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     dm.Dispose()
   End Sub
 
@@ -87,7 +87,7 @@ Public Class TransferTests
     Dim dm = InitializedImporter()
     dm.ClosedTransfer()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
-    Assert.Equal({7301}, Query("dm_web", "SELECT UniqueID FROM WayBills").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+    Assert.Equal({7301}, Query(WebBase, "SELECT UniqueID FROM WayBills").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
     Assert.Equal(nn.ToString, LocalParam("LastTransferClosedID"))
     dm.Dispose()
   End Sub

@@ -1,8 +1,17 @@
 Imports SyncDM.DataImport
 
 Public Class UpdateTests
+  Implements IDisposable
 
   Private ReadOnly AppFolder As String = SyncDM.CommonNET.AppDir()
+  Private ReadOnly LaidOut As New List(Of String)
+
+  ''' <summary>The files a test put on the server go after it.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    For Each f In LaidOut
+      File.Delete(UpdateFolder & f)
+    Next
+  End Sub
 
   ''' <summary>Files on the server, named Name_version.ext; the local ones beside the program.</summary>
   Private Sub LayOut(ByVal ServerFiles As String(), ByVal LocalCopiesOfSyncDM As String())
@@ -15,6 +24,7 @@ Public Class UpdateTests
     For Each f In ServerFiles
       File.WriteAllText(UpdateFolder & f, "content of " & f)
     Next
+    LaidOut.AddRange(ServerFiles)
     For Each f In LocalCopiesOfSyncDM
       File.Copy(AppFolder & "SyncDM.exe", AppFolder & f, True)
     Next
@@ -61,7 +71,7 @@ Public Class UpdateTests
     Dim form As SyncDM.frmMain = StartMainForm()
     Try
       form.CheckNewVersionToolStripMenuItem.PerformClick()
-      Assert.Equal("1000000000", Scalar("dm_web", "SELECT ParamValue FROM Param WHERE ParamName = 'SyncVersion002'"))
+      Assert.Equal("1000000000", Scalar(WebBase, "SELECT ParamValue FROM Param WHERE ParamName = 'SyncVersion002'"))
       Assert.Equal("content of SyncDM_1000000001.exe", File.ReadAllText(AppFolder & "SyncDM_new.exe"))
       Assert.Matches("(?s)Check new version for SyncDM\.exe\s.*New version SyncDM download complete!.*Check new version for LoaderDM\.exe.*Check new version other files", LogText())
       Assert.DoesNotContain("rror", LogText())
@@ -69,7 +79,6 @@ Public Class UpdateTests
     Finally
       form.Dispose()
       File.Delete(AppFolder & "SyncDM_new.exe")
-      File.Delete(UpdateFolder & "SyncDM_1000000001.exe")
       If Not hadTemp Then Directory.Delete(AppFolder & "Temp")
     End Try
   End Sub
