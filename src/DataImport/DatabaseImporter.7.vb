@@ -54,6 +54,7 @@ Partial Public Class DatabaseImporter
                 ' date-format setting.
                 SQLCommand1.CommandText = "SELECT  ISNULL(MIN(NN), 0)  FROM LogUpdate WHERE ModifDate >  '" & Format(DateAdd(DateInterval.Day, -7, Now()), "yyyyMMdd") & "' "
                 Number = SQLCommand1.ExecuteScalar()
+                LastTransferClosedID = Number
             End If
             ' A # table is visible only to the session that created it. The per-record batch joins
             ' #CDEX through SQLCommand1, so it must use the connection this ran on. The table is
@@ -334,8 +335,9 @@ Partial Public Class DatabaseImporter
                     Number = ""
                 End If
 
+                Dim Com As String = ""
                 If Len(Number) > 10 Then
-                    Replace(Number, "\", "\\")
+                    Com = Replace(Number, "\", "\\")
                 End If
 
                 'Проверяем накладную на связанные с ней сообщения
@@ -357,6 +359,24 @@ Partial Public Class DatabaseImporter
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText = _ErrorText + "Error!" + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.StackTrace + ControlChars.CrLf + ex.Source
                     conCopyM_Exec.Close()
+                    Exit Sub
+                End Try
+
+                Try
+                    If Com.Length > 0 Then
+                        MySQLCommand1.CommandText = Com
+                        If Not _Error Then
+                            MySQLCommand1.CommandTimeout = 900
+                            MySQLCommand1.ExecuteScalar()
+                        End If
+                        PCH("CallDeliveries: " & TableID, True, False)
+                    Else
+                        PCH("CallDeliveries: " & TableID & " - skip!", True, False)
+                    End If
+                Catch ex As Exception
+                    _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
+                    _ErrorText = _ErrorText + "MySQL Error!" + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.StackTrace + ControlChars.CrLf + ex.Source + ControlChars.CrLf + Com
+                    conMySQL.Close()
                     Exit Sub
                 End Try
 

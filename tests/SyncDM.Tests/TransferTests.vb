@@ -76,11 +76,13 @@ Public Class TransferTests
   End Sub
 
   <Fact>
-  Public Sub ClosedTransferForwardsTheWayBillsOfDeliveriesPassedToBranchOneAfterItsMark()
+  Public Sub ClosedTransferForwardsDeliveriesPassedToBranchOneWithTheirWayBillsAfterItsMark()
     ResetDatabases(Branch:=2)
     UseSettings()
     Dim before As Integer = LocalDelivery(8101, 8100, 1, LocalWayBill(7101, Now.AddMinutes(-5)), DBNull.Value, 3)
     LocalDelivery(8201, 8200, 2, LocalWayBill(7201, Now.AddMinutes(-5)), DBNull.Value, 3)
+    ' The branch's own delivery (SrcUniqueID = UniqueID) stays.
+    LocalDelivery(8401, 8401, 1, LocalWayBill(7401, Now.AddMinutes(-5)), DBNull.Value, 3)
     Dim nn As Integer = LocalDelivery(8301, 8300, 1, LocalWayBill(7301, Now.AddMinutes(-5)), DBNull.Value, 3)
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastTransferClosedID', @p0)", before.ToString)
 
@@ -88,6 +90,7 @@ Public Class TransferTests
     dm.ClosedTransfer()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
     Assert.Equal({7301}, Query(WebBase, "SELECT UniqueID FROM WayBills").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+    Assert.Equal({"8301 1 8300 7301 local street"}, Query(WebBase, "SELECT CONCAT_WS(' ', UniqueID, ToBranch, SrcUniqueID, WayBillID, Address) FROM CallDeliveries").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     Assert.Equal(nn.ToString, LocalParam("LastTransferClosedID"))
     dm.Dispose()
   End Sub
