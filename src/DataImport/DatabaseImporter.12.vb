@@ -199,12 +199,12 @@ Partial Public Class DatabaseImporter
                                   "VALUES (" & newValue & ") "
 
                         SQLText = Replace(SQLText, "\", "\\")
-
-                        conMySQL.CommandText = SQLText
-                        conMySQL.ExecuteNonQuery()
-
-                        rowN += 1
                     End If
+
+                    conMySQL.CommandText = SQLText
+                    conMySQL.ExecuteNonQuery()
+
+                    rowN += 1
                     Application.DoEvents()
                 End While
 

@@ -18,12 +18,12 @@ Public Class CenterTests
   ''' as deleted; CopyMaster clients 70 and 80 with those numbers.
   ''' </summary>
   Private Sub SeedOrders(ByVal WebDb As String)
-    Query(WebDb, "INSERT INTO Clients (ID, ClientNum) VALUES (7, 500), (8, 501)")
-    Query(WebDb, "INSERT INTO Orders (ID, CustomerID, UpdateDate) VALUES (10, 7, NOW()), (11, 8, NOW()), (12, 7, '2022-12-31'), (13, 8, NOW())")
-    Local("INSERT INTO Clients (ID, ClientNum) VALUES (7, 500)")
+    Query(WebDb, "INSERT INTO Clients (ID, ClientNum, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email) VALUES (7, 500, '', 1, '', '', '', '', '', '', '', ''), (8, 501, '', 1, '', '', '', '', '', '', '', '')")
+    Query(WebDb, "INSERT INTO Orders (ID, CustomerID, UpdateDate, Sent, ProjectID, BranchID) VALUES (10, 7, NOW(), NOW(), 0, 1), (11, 8, NOW(), NOW(), 0, 1), (12, 7, '2022-12-31', NOW(), 0, 1), (13, 8, NOW(), NOW(), 0, 1)")
+    Local("INSERT INTO Clients (ID, ClientNum, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email) VALUES (7, 500, '', 1, '', '', '', '', '', '', '', '')")
     Local("INSERT INTO Orders (ID, CustomerID, Sent, BranchID) VALUES (20, 7, NOW(), 1), (21, 7, NOW(), 1)")
     Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) VALUES (4, 20, 1), (4, 21, 2)")
-    Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum) VALUES (70, 500), (80, 501)")
+    Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum, ClientName, Boss, Telephone, City, Street, IndexCode, Fax, Email, IdentityNumber, IdentityNumberAdd, StartDate) VALUES (70, 500, '', '', '', '', '', '', '', '', 0, 0, NOW()), (80, 501, '', '', '', '', '', '', '', '', 0, 0, NOW())")
   End Sub
 
   <Fact>
@@ -50,7 +50,7 @@ Public Class CenterTests
     ResetDatabases(Branch:=1)
     ResetWebDatabase("cyrovik_cm")
     UseSettings("MyBaseName=cyrovik_cm", "IsExportArchitectToWeb=1")
-    Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum, ClientType, IdentityNumber, IdentityNumberAdd, StartDate) VALUES (1, 11, 1, 111, 1, '2022-03-01'), (2, 12, 2, 222, 2, '2022-03-01')")
+    Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum, ClientType, IdentityNumber, IdentityNumberAdd, StartDate, ClientName, Boss, Telephone, City, Street, IndexCode, Fax, Email) VALUES (1, 11, 1, 111, 1, '2022-03-01', '', '', '', '', '', '', '', ''), (2, 12, 2, 222, 2, '2022-03-01', '', '', '', '', '', '', '', '')")
     Query(CopyMasterBase, "INSERT INTO Projects (ProjectID, ProjectName) VALUES (5, 'Tower')")
     Query(CopyMasterBase, "INSERT INTO Orders (OrderNum, ProjectID, ClientID, ConsultantID, OrderDate) VALUES (900, 5, 1, 2, '2023-05-10'), (901, 6, 1, NULL, '2023-06-01')")
     Query(CopyMasterBase, "INSERT INTO TblBlanks (ID, ArchitectID, Client, Telephone, Email) VALUES (900, 2, 'Dana', '03', 'd@x')")

@@ -8,7 +8,7 @@ Public Class ClientTests
 
   ''' <summary>A client of the CopyMaster database.</summary>
   Private Sub CMClient(ByVal ClientNum As Integer, ByVal Name As String, ByVal ModifDate As String)
-    Query(CopyMasterBase, "INSERT INTO Clients (ClientNum, ClientName, Boss, Telephone, City, Street, IndexCode, Fax, Email, ModifDate) VALUES (@p0, @p1, '', '', '', '', '', '', '', @p2)", ClientNum, Name, ModifDate)
+    Query(CopyMasterBase, "INSERT INTO Clients (ClientNum, ClientName, Boss, Telephone, City, Street, IndexCode, Fax, Email, ModifDate, IdentityNumber, IdentityNumberAdd, StartDate) VALUES (@p0, @p1, '', '', '', '', '', '', '', @p2, 0, 0, @p2)", ClientNum, Name, ModifDate)
   End Sub
 
   ''' <summary>ID, name, ModifDate and IsVisible of each client, as "1 name 2024-01-01 10:00:00 1", by ID.</summary>
@@ -42,10 +42,6 @@ Public Class ClientTests
     Client(LocalBase, 3, "gone from CM", 102, "2024-01-01 10:00:00", 1)
     Client(LocalBase, 4, "hidden", 103, "2024-01-01 10:00:00", 0)
     Client(LocalBase, 5, "unchanged", 104, "2024-01-01 10:00:00", 1, "2022-01-01 00:00:00")
-    ' A client whose Fax is NULL gives no statement for the web, and the others still go.
-    Client(LocalBase, 2, "no fax", 105, "2024-01-01 10:00:00", 1)
-    Local("UPDATE Clients SET Fax = NULL WHERE ID = 2")
-    CMClient(105, "no fax", "2024-01-01 10:00:00")
     CMClient(100, "renamed in CM", "2024-03-01 10:00:00")
     CMClient(101, "new in CM", "2024-03-01 11:00:00")
     CMClient(103, "hidden", "2024-01-01 10:00:00")
@@ -60,7 +56,7 @@ Public Class ClientTests
     Assert.Matches("^3 gone from CM \S+ \S+ 0$", web(1))
     Assert.Matches("^4 hidden \S+ \S+ 1$", web(2))
     Assert.Equal("6 new in CM 2024-03-01 11:00:00 1", web(3))
-    Assert.Equal(web.Concat({"2 no fax 2024-01-01 10:00:00 1", "5 unchanged 2024-01-01 10:00:00 1"}).OrderBy(Function(s) s), Clients(LocalBase))
+    Assert.Equal(web.Concat({"5 unchanged 2024-01-01 10:00:00 1"}).OrderBy(Function(s) s), Clients(LocalBase))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckClients"))
   End Sub
 

@@ -54,20 +54,21 @@ Public Class ExportImportTests
     ResetDatabases(Branch:=2)
     UseSettings()
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastReceiptTime', @p0)", Format(Now.AddDays(-1), "yyyyMMdd HH:mm:ss"))
-    Local("INSERT INTO Clients (ID, ClientName) VALUES (5, 'Old'), (6, 'Old'), (8, 'Old')")
+    Local("INSERT INTO Clients (ID, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email, ClientNum) VALUES (5, 'Old', 1, '', '', '', '', '', '', '', '', 5), (6, 'Old', 1, '', '', '', '', '', '', '', '', 6), (8, 'Old', 1, '', '', '', '', '', '', '', '', 8)")
     Local("INSERT INTO Orders (ID, Sent, BranchID) VALUES (9, NOW(), 1)")
-    Local("INSERT INTO OrderDatas (ID) VALUES (9)")
+    Local("INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (9, '', '', '', '', '', '', '', '', '')")
     Local("INSERT INTO CallDeliveries (UniqueID) VALUES (1000007)")
     Local("INSERT INTO WayBills (BranchID, UniqueID) VALUES (1, 1000008)")
     ' Deletions: client 5, client 6 before LastDeleteTime, and the center's order, delivery and waybill.
     Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate, UpdateDate) VALUES (2, 5, 2, NOW(), NOW()), (2, 6, 2, NOW(), NOW() - INTERVAL 2 DAY), (4, 9, 2, NOW(), NOW()), (1, 1000007, 2, NOW(), NOW()), (5, 1000008, 2, NOW(), NOW())")
-    Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, Locked, Comments, ClientNum, ModifDate, UpdateDate) VALUES (7, 'New', 1, 0, NULL, 77, NOW(), NOW()), (8, 'Renamed', 1, 1, 'note', 88, NOW(), NOW()), (10, 'Stale', 1, 0, NULL, 10, NOW(), NOW() - INTERVAL 2 DAY)")
+    Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, Locked, Comments, ClientNum, ModifDate, UpdateDate, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email) VALUES " &
+        "(7, 'New', 1, 0, NULL, 77, NOW(), NOW(), '', '', '', '', '', '', '', ''), (8, 'Renamed', 1, 1, 'note', 88, NOW(), NOW(), '', '', '', '', '', '', '', ''), (10, 'Stale', 1, 0, NULL, 10, NOW(), NOW() - INTERVAL 2 DAY, '', '', '', '', '', '', '', '')")
 
     Dim dm = InitializedImporter()
     dm.StartImport()
     dm.Dispose()
     Assert.Equal("", dm.ErrorText)
-    Assert.Equal({"6 Old", "7 New 77 -", "8 Renamed 88 note"}, Query(LocalBase, "SELECT CONCAT_WS(' ', ID, ClientName, ClientNum, IF(ClientNum IS NULL, NULL, IFNULL(Comments, '-'))) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    Assert.Equal({"6 Old 6 -", "7 New 77 -", "8 Renamed 88 note"}, Query(LocalBase, "SELECT CONCAT_WS(' ', ID, ClientName, ClientNum, IFNULL(Comments, '-')) FROM Clients ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     Assert.Equal(1L, Scalar(LocalBase, "SELECT COUNT(*) FROM Orders"))
     For Each name In {"LastDeleteTime", "LastReceiptTime"}
       Assert.InRange(Date.ParseExact(LocalParam(name), "yyyyMMdd HH:mm:ss", Nothing), Now.AddMinutes(-3), Now.AddMinutes(-2))
@@ -76,7 +77,7 @@ Public Class ExportImportTests
     ' The center takes every deletion but the clients', and no clients.
     Local("UPDATE GlobalSettings SET Value = '1' WHERE Name = 'CurrentBranchID'")
     Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) VALUES (2, 6, 2)")
-    Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, ClientNum) VALUES (11, 'Newer', 1, 11)")
+    Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email, ClientNum) VALUES (11, 'Newer', 1, '', '', '', '', '', '', '', '', 11)")
     dm = InitializedImporter()
     dm.StartImport()
     dm.Dispose()

@@ -6,7 +6,12 @@ Public Class OldDocumentsTests
   ''' <summary>An order sent at Sent, locally and on the web.</summary>
   Private Shared Sub Order(ByVal ID As Integer, ByVal Sent As Date)
     Local("INSERT INTO Orders (ID, Sent, BranchID) VALUES (@p0, @p1, 1)", ID, Sent)
-    Web("INSERT INTO Orders (ID, Sent, BranchID) VALUES (@p0, @p1, 1)", ID, Sent)
+    Web("INSERT INTO Orders (ID, Sent, BranchID, ProjectID) VALUES (@p0, @p1, 1, 0)", ID, Sent)
+  End Sub
+
+  ''' <summary>The order data of orders 1 and 2, with empty texts.</summary>
+  Private Shared Sub OrderData(ByVal Database As String)
+    Query(Database, "INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (1, '', '', '', '', '', '', '', '', ''), (2, '', '', '', '', '', '', '', '', '')")
   End Sub
 
   Private Shared Function Ids(ByVal Database As String, ByVal Sql As String) As IEnumerable(Of Integer)
@@ -18,13 +23,12 @@ Public Class OldDocumentsTests
     ResetDatabases(Branch:=1)
     UseSettings()
     Order(1, Old) : Order(2, Recent)
-    Local("INSERT INTO OrderDatas (ID) VALUES (1), (2)")
+    OrderData(LocalBase) : OrderData(WebBase)
     Local("INSERT INTO WayBills (ID, CreateDate, BranchID) VALUES (1, @p0, 1), (2, @p1, 1)", Old, Recent)
     ' By its order, by its waybill, and neither.
     Local("INSERT INTO CallDeliveries (ID, OrderID, WayBillID) VALUES (1, 1, 2), (2, 2, 1), (3, 2, 2)")
-    Web("INSERT INTO OrderDatas (ID) VALUES (1), (2)")
-    Web("INSERT INTO WayBills (UniqueID, CreateDate) VALUES (11, @p0), (12, @p1), (13, @p1)", Old, Recent)
-    Web("INSERT INTO CallDeliveries (ID, CallTime, WayBillID) VALUES (1, @p0, 13), (2, @p1, 11), (3, @p1, 12)", Old, Recent)
+    Web("INSERT INTO WayBills (UniqueID, CreateDate, BranchID) VALUES (11, @p0, 1), (12, @p1, 1), (13, @p1, 1)", Old, Recent)
+    Web("INSERT INTO CallDeliveries (ID, CallTime, WayBillID, SortOrder) VALUES (1, @p0, 13, 0), (2, @p1, 11, 0), (3, @p1, 12, 0)", Old, Recent)
 
     Dim dm = InitializedImporter()
     dm.DeleteOldLocalDoc()

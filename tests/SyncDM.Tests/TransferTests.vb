@@ -30,13 +30,13 @@ Public Class TransferTests
         "VALUES (501, 1, 'a', 'blank owner', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp', 'urgent', @p0, 'A-501')", Now.Date)
     ' The web order has no AlternateID: the local one, first taken from TblBlanks, follows it to NULL.
     Web("INSERT INTO Orders (ID, Sent, ProjectID, AlternateID, BranchID) VALUES (501, @p0, 0, NULL, 1)", Now.Date)
-    Web("INSERT INTO OrderDatas (ID, Address, Owner) VALUES (501, 'order street', 'web owner')")
+    Web("INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (501, 'order street', 'web owner', '', '', '', '', '', '', '')")
     WebDelivery(9001, 2, Now.AddHours(-1))
     WebDelivery(9002, 2, Now.AddHours(-1))
     WebDelivery(9003, 3, Now.AddHours(-1))
     ' Older web copies of what goes up: they give way.
     WebDelivery(8001, 3, Now.AddHours(-1))
-    Web("INSERT INTO WayBills (UniqueID, CourierName, ModifDate) VALUES (7001, 'old', @p0)", Now.AddHours(-1))
+    Web("INSERT INTO WayBills (UniqueID, CourierName, ModifDate, BranchID) VALUES (7001, 'old', @p0, 2)", Now.AddHours(-1))
     ' Up: deliveries this branch passes to branch 3, on their waybill, for order 601; the first is before the mark.
     Local("INSERT INTO Orders (ID, Sent, AlternateID, BranchID) VALUES (601, @p0, 'B-601', 2)", Now.Date)
     Local("INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (601, 'x', 'local owner', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp')")
