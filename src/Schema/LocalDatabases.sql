@@ -50,6 +50,48 @@ CREATE TABLE ConsultantsArch (ConsultantID int IDENTITY(1,1) PRIMARY KEY, Projec
   ArchitectID int NULL, ContactID int NULL, ContactName nvarchar(100) NULL, Telephone nvarchar(50) NULL,
   EMail nvarchar(100) NULL, LastDate datetime NULL, UpdateDate datetime NOT NULL DEFAULT (getdate()))
 GO
+-- Each change to these five tables is logged in LogUpdate (TableID as ModuleMain.TablesDM; OperationID 1 insert,
+-- 2 delete, 3 update): SyncDM reads the log to send the office's changes and to know what it took down.
+CREATE TRIGGER UpdateCallDeliveries ON CallDeliveries AFTER INSERT, UPDATE, DELETE AS
+BEGIN
+  SET NOCOUNT ON
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 1, ID, 1, getdate() FROM inserted WHERE ID NOT IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 1, ID, 3, getdate() FROM inserted WHERE ID IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 1, ID, 2, getdate() FROM deleted WHERE ID NOT IN (SELECT ID FROM inserted)
+END
+GO
+CREATE TRIGGER UpdateClients ON Clients AFTER INSERT, UPDATE, DELETE AS
+BEGIN
+  SET NOCOUNT ON
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 2, ID, 1, getdate() FROM inserted WHERE ID NOT IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 2, ID, 3, getdate() FROM inserted WHERE ID IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 2, ID, 2, getdate() FROM deleted WHERE ID NOT IN (SELECT ID FROM inserted)
+END
+GO
+CREATE TRIGGER UpdateOrderDatas ON OrderDatas AFTER INSERT, UPDATE, DELETE AS
+BEGIN
+  SET NOCOUNT ON
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 3, ID, 1, getdate() FROM inserted WHERE ID NOT IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 3, ID, 3, getdate() FROM inserted WHERE ID IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 3, ID, 2, getdate() FROM deleted WHERE ID NOT IN (SELECT ID FROM inserted)
+END
+GO
+CREATE TRIGGER UpdateOrders ON Orders AFTER INSERT, UPDATE, DELETE AS
+BEGIN
+  SET NOCOUNT ON
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 4, ID, 1, getdate() FROM inserted WHERE ID NOT IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 4, ID, 3, getdate() FROM inserted WHERE ID IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 4, ID, 2, getdate() FROM deleted WHERE ID NOT IN (SELECT ID FROM inserted)
+END
+GO
+CREATE TRIGGER UpdateWayBills ON WayBills AFTER INSERT, UPDATE, DELETE AS
+BEGIN
+  SET NOCOUNT ON
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 5, ID, 1, getdate() FROM inserted WHERE ID NOT IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 5, ID, 3, getdate() FROM inserted WHERE ID IN (SELECT ID FROM deleted)
+  INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) SELECT 5, ID, 2, getdate() FROM deleted WHERE ID NOT IN (SELECT ID FROM inserted)
+END
+GO
 USE CopyMaster
 GO
 IF OBJECT_ID('Clients') IS NOT NULL DROP TABLE Clients

@@ -55,7 +55,7 @@ Public Class TColDef
   Public DefaultExpr As TNode
 End Class
 
-''' <summary>A statement: SELECT, INSERT, UPDATE, DELETE, DECLARE, SETVAR, NOOP, IF, WHILE, BLOCK, CREATE, ALTER, DROP, TRUNCATE, DISABLE, USE.</summary>
+''' <summary>A statement: SELECT, INSERT, UPDATE, DELETE, DECLARE, SETVAR, NOOP, IF, WHILE, BLOCK, CREATE, ALTER, DROP, TRUNCATE, TRIGGER, DISABLE, USE.</summary>
 Public Class TStmt
   Public Kind As String
   Public Sel As TSel
@@ -73,6 +73,8 @@ Public Class TStmt
   Public Types As New List(Of String)
   Public ColDefs As New List(Of TColDef)
   Public PkCols As New List(Of String)
+  ''' <summary>The table of CREATE TRIGGER (whose events are Cols and statements Body).</summary>
+  Public OnTable As List(Of String)
 End Class
 
 Public Class TSqlParser
@@ -313,6 +315,24 @@ Public Class TSqlParser
         pos += 1
       Case "CREATE", "ALTER"
         pos += 1 : s.Kind = t.Up
+        If s.Kind = "CREATE" AndAlso Accept("TRIGGER") Then
+          ' CREATE TRIGGER name ON table {AFTER | FOR} event[, ...] AS statements to the end of the batch.
+          s.Kind = "TRIGGER"
+          s.Names = ParseName()
+          Expect("ON")
+          s.OnTable = ParseName()
+          If Not Accept("FOR") Then Expect("AFTER")
+          s.Cols = New List(Of String)
+          Do
+            If Not (IsAt("INSERT") OrElse IsAt("UPDATE") OrElse IsAt("DELETE")) Then Throw Syntax()
+            s.Cols.Add(Peek.Up) : pos += 1
+          Loop While Accept(",")
+          Expect("AS")
+          While Peek.Kind <> "e"c
+            s.Body.Add(ParseStmt())
+          End While
+          Return s
+        End If
         Expect("TABLE")
         s.Names = ParseName()
         If s.Kind = "CREATE" Then Expect("(") Else Expect("ADD")

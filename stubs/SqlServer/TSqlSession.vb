@@ -147,6 +147,10 @@ Partial Public Class TSqlSession
         Dim tbl = S.Names(S.Names.Count - 1)
         If tbl.StartsWith("#") AndAlso S.Kind = "CREATE" Then temps.Add(tbl)
         If S.Kind = "DROP" Then temps.Remove(tbl)
+      Case "TRIGGER"
+        For Each t In TriggerSql(S)
+          NonQuery(t)
+        Next
       Case "USE"
         con.ChangeDatabase(ResolveDb(S.Names(0)))
         tblCache.Clear() : colCache.Clear()

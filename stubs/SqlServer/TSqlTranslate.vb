@@ -22,6 +22,9 @@ Partial Public Class TSqlSession
   Private dbCache As Dictionary(Of String, String)
   Private tblCache As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
   Private colCache As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+  ' While a trigger's body is translated: its table and the event of the MariaDB trigger being made.
+  Private trig As TSrcInfo
+  Private trigEvent As String
 
   Public Shared Function TypeSpec(ByVal Name As String, ByVal A1 As String, ByVal A2 As String) As String
     Select Case Name.Split("("c)(0).Trim.ToLowerInvariant
@@ -264,6 +267,17 @@ Partial Public Class TSqlSession
         T = "d" : Return "NOW()"
       Case "OBJECT_ID"
         T = "i" : Return If(E.Kids(0).Kind = "str" AndAlso ObjectExists(E.Kids(0).Text), "1", "NULL")
+      Case "OBJECTPROPERTY"
+        ' ExecIsTriggerDisabled of object_id('name'): 0 while MariaDB holds a trigger of that name
+        ' (it runs; DISABLE TRIGGER drops it), NULL when there is none, as for a missing object.
+        Dim o = E.Kids(0)
+        If E.Kids(1).Kind = "str" AndAlso E.Kids(1).Text.Equals("ExecIsTriggerDisabled", StringComparison.OrdinalIgnoreCase) AndAlso
+           o.Kind = "fn" AndAlso o.Text = "OBJECT_ID" AndAlso o.Kids(0).Kind = "str" Then
+          Dim parts = o.Kids(0).Text.Split("."c)
+          T = "i"
+          Return "(SELECT 0 FROM information_schema.TRIGGERS WHERE TRIGGER_SCHEMA = " & If(parts.Length >= 3 AndAlso parts(0) <> "", Lit(ResolveDb(parts(0))), "DATABASE()") &
+                 " AND TRIGGER_NAME = " & Lit(parts(parts.Length - 1).Trim("["c, "]"c)) & ")"
+        End If
       Case "DATEADD"
         Dim units As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
           {"dd", "DAY"}, {"d", "DAY"}, {"day", "DAY"}, {"mm", "MONTH"}, {"m", "MONTH"}, {"month", "MONTH"},
@@ -386,6 +400,9 @@ Partial Public Class TSqlSession
   ''' <summary>A table name (db.schema.table, #temp, INFORMATION_SCHEMA.x) in MariaDB form; Info gets its columns.</summary>
   Private Function TableRef(ByVal Names As List(Of String), ByVal Info As TSrcInfo) As String
     Dim tbl = Names(Names.Count - 1)
+    If trig IsNot Nothing AndAlso Names.Count = 1 AndAlso (tbl.Equals("inserted", StringComparison.OrdinalIgnoreCase) OrElse tbl.Equals("deleted", StringComparison.OrdinalIgnoreCase)) Then
+      Return PseudoTable(tbl.Equals("inserted", StringComparison.OrdinalIgnoreCase), Info)
+    End If
     If tbl.StartsWith("#") Then
       Info.TName = tbl.ToUpperInvariant
       Info.Cols = ColsOf("", Info.TName)
@@ -396,7 +413,7 @@ Partial Public Class TSqlSession
       Info.Cols = ColsOf("information_schema", Info.TName)
       Return "(SELECT * FROM information_schema." & Q(Info.TName) & " WHERE TABLE_SCHEMA = DATABASE())"
     End If
-    Dim db = ResolveDb(If(Names.Count >= 3 AndAlso Names(Names.Count - 3) <> "", Names(Names.Count - 3), con.Database))
+    Dim db = DbOf(Names)
     If Not tblCache.ContainsKey(db) Then
       Dim d As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
       For Each r In Rows("SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = " & Lit(db))
@@ -407,6 +424,11 @@ Partial Public Class TSqlSession
     If Not tblCache(db).TryGetValue(tbl, Info.TName) Then Throw New TSqlError(208, "Invalid object name '" & String.Join(".", Names) & "'.")
     Info.Cols = ColsOf(db, Info.TName)
     Return Q(db) & "." & Q(Info.TName)
+  End Function
+
+  ''' <summary>The database of a name: its third part from the end, else the current one.</summary>
+  Private Function DbOf(ByVal Names As List(Of String)) As String
+    Return ResolveDb(If(Names.Count >= 3 AndAlso Names(Names.Count - 3) <> "", Names(Names.Count - 3), con.Database))
   End Function
 
   Private Function ResolveDb(ByVal Name As String) As String
@@ -517,7 +539,7 @@ Partial Public Class TSqlSession
     If temp Then
       name = Q(tbl.ToUpperInvariant)
     Else
-      name = Q(ResolveDb(If(S.Names.Count >= 3 AndAlso S.Names(S.Names.Count - 3) <> "", S.Names(S.Names.Count - 3), con.Database))) & "." & Q(tbl)
+      name = Q(DbOf(S.Names)) & "." & Q(tbl)
     End If
     If S.Kind = "TRUNCATE" Then Return "TRUNCATE TABLE " & name
     tblCache.Clear() : colCache.Clear()
@@ -525,7 +547,8 @@ Partial Public Class TSqlSession
       Case "DROP"
         Return "DROP " & If(temp, "TEMPORARY ", "") & "TABLE " & name
       Case "DISABLE"
-        Return "DROP TRIGGER IF EXISTS " & Q(tbl)
+        ' Every MariaDB trigger made from it (TriggerSql) goes.
+        Return String.Join("; ", {"", "$insert", "$update", "$delete"}.Select(Function(x) "DROP TRIGGER IF EXISTS " & Q(tbl & x)))
     End Select
     Dim defs As New List(Of String)
     For Each d In S.ColDefs
@@ -539,5 +562,53 @@ Partial Public Class TSqlSession
     End If
     If S.PkCols.Count > 0 Then defs.Add("PRIMARY KEY (" & String.Join(", ", S.PkCols.Select(AddressOf Q)) & ")")
     Return "CREATE " & If(temp, "TEMPORARY ", "") & "TABLE " & name & " (" & String.Join(", ", defs) & ") DEFAULT CHARSET=utf8mb4"
+  End Function
+
+  ''' <summary>
+  ''' CREATE TRIGGER as MariaDB triggers, one per event and FOR EACH ROW: the first keeps the name,
+  ''' the others are name$event. The body's INSERT, UPDATE and DELETE run for each row.
+  ''' </summary>
+  Private Function TriggerSql(ByVal S As TStmt) As List(Of String)
+    Dim r As New List(Of String)
+    trig = New TSrcInfo
+    Try
+      Dim tbl = TableRef(S.OnTable, trig)
+      For Each ev In S.Cols
+        trigEvent = ev
+        Dim name = S.Names(S.Names.Count - 1) & If(r.Count = 0, "", "$" & ev.ToLowerInvariant)
+        r.Add("CREATE TRIGGER " & Q(DbOf(S.OnTable)) & "." & Q(name) & " AFTER " & ev & " ON " & tbl & " FOR EACH ROW BEGIN " & TriggerBody(S.Body) & "END")
+      Next
+    Finally
+      trig = Nothing
+    End Try
+    Return r
+  End Function
+
+  Private Function TriggerBody(ByVal Stmts As List(Of TStmt)) As String
+    Dim sb As New System.Text.StringBuilder
+    For Each b In Stmts
+      Select Case b.Kind
+        Case "INSERT", "UPDATE", "DELETE"
+          sb.Append(DmlSql(b) & "; ")
+        Case "BLOCK"
+          sb.Append(TriggerBody(b.Body))
+        Case "NOOP"
+        Case Else
+          Throw New TSqlError(50000, "The stand-in runs only INSERT, UPDATE and DELETE in a trigger, not " & b.Kind & ".")
+      End Select
+    Next
+    Return sb.ToString
+  End Function
+
+  ''' <summary>
+  ''' inserted or deleted in a trigger's body: the row (NEW or OLD) as a derived table of the trigger
+  ''' table's columns, empty where the event has none (deleted on INSERT, inserted on DELETE).
+  ''' </summary>
+  Private Function PseudoTable(ByVal Inserted As Boolean, ByVal Info As TSrcInfo) As String
+    Dim empty = trigEvent = If(Inserted, "DELETE", "INSERT")
+    Dim row = If(trigEvent = "INSERT" OrElse (Inserted AndAlso trigEvent = "UPDATE"), "NEW", "OLD")
+    Info.TName = If(Inserted, "inserted", "deleted")
+    Info.Cols = trig.Cols
+    Return "(SELECT " & String.Join(", ", trig.Cols.Keys.Select(Function(c) row & "." & Q(c) & " AS " & Q(c))) & If(empty, " FROM DUAL WHERE 0", "") & ")"
   End Function
 End Class

@@ -14,15 +14,15 @@ Public Class CenterTests
 
   ''' <summary>
   ''' Web orders 10, 11 and 13 changed now and 12 before the last check, of web clients 7 and 8
-  ''' (ClientNum 500 and 501); local order 20 of local client 7, logged as changed, and 21, logged
-  ''' as deleted; CopyMaster clients 70 and 80 with those numbers.
+  ''' (ClientNum 500 and 501); local orders 20 and 21 of local client 7, 21 deleted since (the
+  ''' triggers log both); CopyMaster clients 70 and 80 with those numbers.
   ''' </summary>
   Private Sub SeedOrders(ByVal WebDb As String)
     Query(WebDb, "INSERT INTO Clients (ID, ClientNum) VALUES (7, 500), (8, 501)")
     Query(WebDb, "INSERT INTO Orders (ID, CustomerID, UpdateDate) VALUES (10, 7, NOW()), (11, 8, NOW()), (12, 7, '2022-12-31'), (13, 8, NOW())")
     Local("INSERT INTO Clients (ID, ClientNum) VALUES (7, 500)")
     Local("INSERT INTO Orders (ID, CustomerID, Sent, BranchID) VALUES (20, 7, NOW(), 1), (21, 7, NOW(), 1)")
-    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) VALUES (4, 20, 1), (4, 21, 2)")
+    Local("DELETE FROM Orders WHERE ID = 21")
     Query(CopyMasterBase, "INSERT INTO Clients (ClientID, ClientNum) VALUES (70, 500), (80, 501)")
   End Sub
 

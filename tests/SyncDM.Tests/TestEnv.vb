@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports MySql.Data.MySqlClient
 Imports SyncDM.DataImport
 
@@ -76,14 +77,25 @@ Public Module TestEnv
   End Function
 
   ''' <summary>
-  ''' Empties every table of the three databases, then makes this installation the given branch
-  ''' (its CurrentBranchID in GlobalSettings), with branch 1 as the center in TblBranches.
+  ''' Empties every table of the three databases and makes again, through the SQL Server stand-in, the
+  ''' schema's local triggers that a DISABLE TRIGGER dropped; then makes this installation the given
+  ''' branch (its CurrentBranchID in GlobalSettings), with branch 1 as the center in TblBranches.
   ''' </summary>
   Public Sub ResetDatabases(Optional ByVal Branch As Integer = 2)
     For Each db In {WebBase, LocalBase, CopyMasterBase}
       For Each r As DataRow In Query(db, "SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = @p0 AND TABLE_TYPE = 'BASE TABLE'", db).Rows
         Query(db, "TRUNCATE TABLE `" & CStr(r(0)) & "`")
       Next
+    Next
+    Dim schema As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/Schema/LocalDatabases.sql"))
+    For Each batch In Regex.Split(schema, "^GO\r?$", RegexOptions.Multiline)
+      Dim m As Match = Regex.Match(batch, "CREATE TRIGGER (\w+)")
+      If m.Success AndAlso CLng(Scalar(LocalBase, "SELECT COUNT(*) FROM information_schema.TRIGGERS WHERE TRIGGER_SCHEMA = @p0 AND TRIGGER_NAME = @p1", LocalBase, m.Groups(1).Value)) = 0 Then
+        Using con As New SqlClient.SqlConnection("Data Source=127.0.0.1," & If(SqlPort, "1433") & ";Initial Catalog=" & LocalBase & ";User ID=dm_user;Password=dm_pass")
+          con.Open()
+          Call New SqlClient.SqlCommand(batch, con).ExecuteNonQuery()
+        End Using
+      End If
     Next
     Web("INSERT INTO TblBranches (Id, IsCentral) VALUES (1, 1), (2, 0), (3, 0)")
     Local("INSERT INTO GlobalSettings (Name, Value, Modified) VALUES ('CurrentBranchID', @p0, NOW())", Branch.ToString)

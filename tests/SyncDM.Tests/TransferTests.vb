@@ -6,19 +6,21 @@ Public Class TransferTests
         "VALUES (@p0, 'Dana', 1, 'web street', '2', 501, '', 0, 77, @p1, @p2, @p3, @p1)", Now.Date, SrcUniqueID, ModifDate, ToBranch)
   End Sub
 
-  ''' <summary>A local waybill with its LogUpdate row (TableID 5); gives its ID.</summary>
-  Private Shared Function LocalWayBill(ByVal UniqueID As Integer, ByVal ModifDate As Date) As Integer
+  ''' <summary>A local waybill (the trigger logs it, TableID 5); gives its ID.</summary>
+  Private Shared Function LocalWayBill(ByVal UniqueID As Integer) As Integer
     Local("INSERT INTO WayBills (CourierID, CreateDate, BranchID, UniqueID, CourierName) VALUES (3, @p0, 2, @p1, 'O''Neil')", Now.Date, UniqueID)
-    Dim id As Integer = CInt(Scalar(LocalBase, "SELECT ID FROM WayBills WHERE UniqueID = @p0", UniqueID))
-    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (5, @p0, 2, @p1)", id, ModifDate)
-    Return id
+    Return CInt(Scalar(LocalBase, "SELECT ID FROM WayBills WHERE UniqueID = @p0", UniqueID))
   End Function
 
-  ''' <summary>A local delivery on that waybill with a LogUpdate row (TableID 1) of OperationID; gives the row's NN.</summary>
+  ''' <summary>
+  ''' A local delivery on that waybill, then passed to ToBranch by an edit (the trigger logs OperationID 3)
+  ''' and, for OperationID 4, marked as sent on in LogUpdate; gives the last log row's NN.
+  ''' </summary>
   Private Shared Function LocalDelivery(ByVal UniqueID As Integer, ByVal SrcUniqueID As Integer, ByVal ToBranch As Integer, ByVal WayBillID As Integer, ByVal OrderID As Object, ByVal OperationID As Integer) As Integer
-    Local("INSERT INTO CallDeliveries (CallTime, Address, Quantity, OrderID, Comments, WayBillID, UniqueID, ToBranch, SrcUniqueID) VALUES (@p0, 'local street', '1', @p1, '', @p2, @p3, @p4, @p5)",
-          Now.Date, OrderID, WayBillID, UniqueID, ToBranch, SrcUniqueID)
-    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (1, LAST_INSERT_ID(), @p0, @p1)", OperationID, Now.AddMinutes(-5))
+    Local("INSERT INTO CallDeliveries (CallTime, Address, Quantity, OrderID, Comments, WayBillID, UniqueID, SrcUniqueID) VALUES (@p0, 'local street', '1', @p1, '', @p2, @p3, @p4)",
+          Now.Date, OrderID, WayBillID, UniqueID, SrcUniqueID)
+    Local("UPDATE CallDeliveries SET ToBranch = @p0 WHERE UniqueID = @p1", ToBranch, UniqueID)
+    If OperationID = 4 Then Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) SELECT 1, ID, 4 FROM CallDeliveries WHERE UniqueID = @p0", UniqueID)
     Return CInt(Scalar(LocalBase, "SELECT MAX(NN) FROM LogUpdate"))
   End Function
 
@@ -40,9 +42,9 @@ Public Class TransferTests
     ' Up: deliveries this branch passes to branch 3, on their waybill, for order 601; the first is before the mark.
     Local("INSERT INTO Orders (ID, Sent, AlternateID, BranchID) VALUES (601, @p0, 'B-601', 2)", Now.Date)
     Local("INSERT INTO OrderDatas (ID, Address, Owner, Telephone, Client, Project, Email, Payment, PaymentAddr, PaymentPhone) VALUES (601, 'x', 'local owner', 't', 'c', 'p', 'e', 'pay', 'pa', 'pp')")
-    Dim before As Integer = LocalDelivery(8000, 8000, 3, LocalWayBill(7000, Now.AddMinutes(-5)), 601, 4)
+    Dim before As Integer = LocalDelivery(8000, 8000, 3, LocalWayBill(7000), 601, 4)
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastTransferSendID', @p0)", before.ToString)
-    Dim nn As Integer = LocalDelivery(8001, 8001, 3, LocalWayBill(7001, Now.AddMinutes(-5)), 601, 4)
+    Dim nn As Integer = LocalDelivery(8001, 8001, 3, LocalWayBill(7001), 601, 4)
 
     Dim dm = InitializedImporter()
     dm.StartTransfer()
@@ -65,10 +67,12 @@ Public Class TransferTests
     Assert.Equal("local owner", Scalar(WebBase, "SELECT Owner FROM OrderDatas WHERE ID = 601"))
     Assert.Equal(nn.ToString, LocalParam("LastTransferSendID"))
 
-    ' A local edit of 9001 is newer than the web's change, 9002's older one is not: only 9002 follows the web.
-    Local("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, ModifDate) VALUES (1, @p0, 2, @p1), (1, @p2, 2, @p3)",
-          down.Rows(0)("ID"), Now, down.Rows(1)("ID"), Now.AddHours(-2))
-    Web("UPDATE CallDeliveries SET Address = 'changed on the web' WHERE SrcUniqueID IN (9001, 9002)")
+    ' The web changes both after they were taken, then the office edits 9001: its edit is newer than the
+    ' web's change, 9002's take is not, so only 9002 follows the web. (The log keeps seconds.)
+    Threading.Thread.Sleep(1100)
+    Web("UPDATE CallDeliveries SET Address = 'changed on the web', ModifDate = NOW() WHERE SrcUniqueID IN (9001, 9002)")
+    Threading.Thread.Sleep(1100)
+    Local("UPDATE CallDeliveries SET Receiver = 'office' WHERE SrcUniqueID = 9001")
     dm.StartTransfer()
     Assert.True(dm.ErrorText = "", dm.ErrorText)
     Assert.Equal({"web street", "changed on the web"}, Query(LocalBase, "SELECT Address FROM CallDeliveries WHERE OrderID = 501 ORDER BY SrcUniqueID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
@@ -79,9 +83,9 @@ Public Class TransferTests
   Public Sub ClosedTransferForwardsTheWayBillsOfDeliveriesPassedToBranchOneAfterItsMark()
     ResetDatabases(Branch:=2)
     UseSettings()
-    Dim before As Integer = LocalDelivery(8101, 8100, 1, LocalWayBill(7101, Now.AddMinutes(-5)), DBNull.Value, 3)
-    LocalDelivery(8201, 8200, 2, LocalWayBill(7201, Now.AddMinutes(-5)), DBNull.Value, 3)
-    Dim nn As Integer = LocalDelivery(8301, 8300, 1, LocalWayBill(7301, Now.AddMinutes(-5)), DBNull.Value, 3)
+    Dim before As Integer = LocalDelivery(8101, 8100, 1, LocalWayBill(7101), DBNull.Value, 3)
+    LocalDelivery(8201, 8200, 2, LocalWayBill(7201), DBNull.Value, 3)
+    Dim nn As Integer = LocalDelivery(8301, 8300, 1, LocalWayBill(7301), DBNull.Value, 3)
     Local("INSERT INTO GlobalSettings (Name, Value) VALUES ('LastTransferClosedID', @p0)", before.ToString)
 
     Dim dm = InitializedImporter()
@@ -89,6 +93,20 @@ Public Class TransferTests
     Assert.True(dm.ErrorText = "", dm.ErrorText)
     Assert.Equal({7301}, Query(WebBase, "SELECT UniqueID FROM WayBills").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
     Assert.Equal(nn.ToString, LocalParam("LastTransferClosedID"))
+    dm.Dispose()
+  End Sub
+
+  <Fact>
+  Public Sub ADeliveryTakenDownOnOnePassIsNotTakenAgainOnTheNext()
+    ResetDatabases(Branch:=2)
+    UseSettings()
+    WebDelivery(9001, 2, Now.AddHours(-1))
+    Dim dm = InitializedImporter()
+    dm.StartTransfer()
+    ' The next pass reads it again (it looks 10 minutes back); the log of its insert marks it as taken.
+    dm.StartTransfer()
+    Assert.True(dm.ErrorText = "", dm.ErrorText)
+    Assert.Equal(1L, Scalar(LocalBase, "SELECT COUNT(*) FROM CallDeliveries WHERE SrcUniqueID = 9001"))
     dm.Dispose()
   End Sub
 
