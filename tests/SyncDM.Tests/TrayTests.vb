@@ -61,12 +61,12 @@ Public Class TrayTests
 
   <Fact>
   Public Sub SynchroNowLiftsAPauseAndAFailedPassStillStartsTheCompanionOnce()
-    Dim synchroCM As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/SynchroCM/bin/Debug/net48/SynchroCM.exe"))
-    Assert.True(File.Exists(synchroCM), synchroCM)
-    ' A SynchroCM already running (a user's) is neither counted nor stopped.
-    Dim others As Integer() = Process.GetProcessesByName("SynchroCM").Select(Function(p) p.Id).ToArray
-    Dim Started = Function() Process.GetProcessesByName("SynchroCM").Where(Function(p) Not others.Contains(p.Id))
-    WriteSettings("MyPassword=wrong", "IsRestartSynchroCM=1", "PathSynchroCM=" & synchroCM)
+    ' The companion under a name of the test's own: a user's running SynchroCM is neither counted nor stopped.
+    Dim companion As String = Path.Combine(Path.GetTempPath(), "TestCM.exe")
+    File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/SynchroCM/bin/Debug/net48/SynchroCM.exe"), companion, True)
+    Dim Started = Function() Process.GetProcessesByName("TestCM")
+    Assert.Empty(Started())
+    WriteSettings("MyPassword=wrong", "IsRestartSynchroCM=1", "PathSynchroCM=" & companion)
     Dim form As SyncDM.frmMain = StartMainForm()
     Try
       form.PauseToolStripMenuItem.PerformClick()
@@ -102,6 +102,7 @@ Public Class TrayTests
       For Each p As Process In Started()
         p.Kill()
       Next
+      File.Delete(companion)
     End Try
   End Sub
 
