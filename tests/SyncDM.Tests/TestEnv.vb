@@ -1,4 +1,3 @@
-Imports System.Text.RegularExpressions
 Imports MySql.Data.MySqlClient
 Imports SyncDM.DataImport
 
