@@ -258,9 +258,9 @@ Module ModuleMain
             End If
 
             If PathSynchroCM.Length = 0 Then
-                ' Looks for the companion by replacing "SyncDM" in the application folder path
-                ' case-insensitively. The result must be an existing file.
-                strTmp1 = Replace(CommonNET.AppDir(), "SyncDM", "SynchroCM", , , CompareMethod.Text)
+                ' Looks for SynchroCM.exe in the folder whose path is the application folder's with
+                ' "SyncDM" replaced case-insensitively. The result must be an existing file.
+                strTmp1 = Replace(CommonNET.AppDir(), "SyncDM", "SynchroCM", , , CompareMethod.Text) & "SynchroCM.exe"
                 If File.Exists(strTmp1) Then PathSynchroCM = strTmp1
             End If
 
@@ -348,8 +348,8 @@ Module ModuleMain
         Try
             ReadLog = CommonNET.GetParamINI("SyncDM_LogNum", "1")
             If IsNumeric(ReadLog) Then
+                If Val(ReadLog) > maxLogNum Or Val(ReadLog) < 1 Then ReadLog = "1"
                 SyncDM_LogNum = CInt(ReadLog)
-                If SyncDM_LogNum > maxLogNum Or SyncDM_LogNum < 1 Then SyncDM_LogNum = 1
             End If
 
             FileName = PathAppData & "SyncDM_LogNum" & Format(SyncDM_LogNum, "0") & ".txt"
@@ -373,7 +373,9 @@ Module ModuleMain
             FI.WriteLine(TextMes)
             FI.Close()
         Catch ex As Exception
-            PCH(ex.Message, True)
+            If FI IsNot Nothing Then FI.Close()
+            ' Shown in the log window only: PCH would call this sub again and fail the same way.
+            TextMessage = TextMessage & ex.Message & vbNewLine
         End Try
 
     End Sub

@@ -364,13 +364,18 @@ Public Class frmMain
   ''' Icon indexes used here are 0 working normally, 1 paused, 2 busy and 3 error. After the first
   ''' failure IsNoChangeImage stays set, and the icon is never changed again.
   ''' </summary>
+  Private TrayIcons(6) As Icon
   Private Sub ChangeImage(ByVal ImageN As Byte)
     If IsNoChangeImage Then Exit Sub
 
     Try
       Dim OpenIcon As Bitmap
-      OpenIcon = CType(ImageListMain.Images(ImageN), Bitmap)
-      NotifyIconMain.Icon = System.Drawing.Icon.FromHandle(OpenIcon.GetHicon)
+      ' Each image's icon is made once: Icon.FromHandle never frees the handle GetHicon makes.
+      If TrayIcons(ImageN) Is Nothing Then
+        OpenIcon = CType(ImageListMain.Images(ImageN), Bitmap)
+        TrayIcons(ImageN) = System.Drawing.Icon.FromHandle(OpenIcon.GetHicon)
+      End If
+      NotifyIconMain.Icon = TrayIcons(ImageN)
     Catch ex As Exception
       PCH("ChangeImage. " & ex.Message, True, False)
 
@@ -407,7 +412,8 @@ Public Class frmMain
   End Sub
 
   ''' <summary>
-  ''' A manual version check. The timer is held off during it and re-enabled at the end.
+  ''' A manual version check. The timer is held off during it and re-enabled at the end, unless
+  ''' the program is paused.
   ''' </summary>
   Private Sub CheckNewVersionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckNewVersionToolStripMenuItem.Click
     TimerSynchro.Enabled = False
@@ -479,7 +485,7 @@ Public Class frmMain
 
     Application.DoEvents()
     ShowLog()
-    TimerSynchro.Enabled = True
+    TimerSynchro.Enabled = Not PauseWork
   End Sub
 
   Private Sub NotifyIconMain_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIconMain.MouseDoubleClick

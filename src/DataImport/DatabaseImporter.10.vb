@@ -65,6 +65,7 @@ Partial Public Class DatabaseImporter
                 & "Error N " & myerror.Number & vbNewLine _
                 & myerror.Message & vbNewLine _
                 & myerror.Procedure
+            conMySqlDet.Close()
             Exit Sub
 
         Catch myerror As Exception
@@ -75,6 +76,7 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
+            conMySqlDet.Close()
             Exit Sub
 
         End Try
@@ -95,7 +97,8 @@ Partial Public Class DatabaseImporter
             _ErrorText &= "Error! Error N " & myerror.Number & vbNewLine _
                 & myerror.Message & vbNewLine _
                 & myerror.Procedure
-            conCopyM_Exec.Close()
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
 
         Catch myerror As Exception
@@ -105,7 +108,8 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
-            conCopyM_Exec.Close()
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
 
         End Try
@@ -123,7 +127,8 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
-
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
         Catch myerror As Exception
             _Error = True
@@ -132,7 +137,8 @@ Partial Public Class DatabaseImporter
                     & myerror.Message & vbNewLine _
                     & myerror.StackTrace & vbNewLine _
                     & myerror.Source
-            conCopyM_Exec.Close()
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
 
         End Try
@@ -146,7 +152,8 @@ Partial Public Class DatabaseImporter
             _ErrorText &= "Error! Error N " & myerror.Number & vbNewLine _
                 & myerror.Message & vbNewLine _
                 & myerror.Procedure
-            conCopyM_Exec.Close()
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
 
         Catch myerror As Exception
@@ -156,7 +163,8 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
-            conCopyM_Exec.Close()
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
 
         End Try
@@ -174,7 +182,8 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
-
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
         Catch myerror As Exception
             _Error = True
@@ -183,12 +192,14 @@ Partial Public Class DatabaseImporter
                     & myerror.Message & vbNewLine _
                     & myerror.StackTrace & vbNewLine _
                     & myerror.Source
-            conCopyM_Exec.Close()
+            conDM_DR.Close()
+            conMySqlDet.Close()
             Exit Sub
 
         End Try
         conDM_DR.Close()
         conDM_DR = Nothing
+        conMySqlDet.Close()
         If _ErrorText <> "" Then PCH(_ErrorText, True)
         Windows.Forms.Application.DoEvents()
         ShowLog()
@@ -226,6 +237,7 @@ Partial Public Class DatabaseImporter
                 & "Error N " & myerror.Number & vbNewLine _
                 & myerror.Message & vbNewLine _
                 & myerror.Procedure
+            conDM_DR.Close()
             Exit Function
 
         Catch myerror As Exception
@@ -236,6 +248,7 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
+            conDM_DR.Close()
             Exit Function
 
         End Try
@@ -295,6 +308,8 @@ Partial Public Class DatabaseImporter
             End If
 
             myRead.Close()
+            conMySqlDet.Close()
+            conDM_DR.Close()
             Windows.Forms.Application.DoEvents()
 
         Catch myerror As MySqlException
@@ -305,6 +320,8 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.StackTrace & vbNewLine _
                 & myerror.Source
+            conMySqlDet.Close()
+            conDM_DR.Close()
 
         Catch myerror As SqlException
             _Error = True
@@ -313,7 +330,8 @@ Partial Public Class DatabaseImporter
                 & myerror.Message & vbNewLine _
                 & myerror.Procedure & vbNewLine _
                 & myCommand.CommandText
-            conCopyM_Exec.Close()
+            conMySqlDet.Close()
+            conDM_DR.Close()
 
         Catch myerror As Exception
             _Error = True
@@ -322,7 +340,8 @@ Partial Public Class DatabaseImporter
                     & myerror.Message & vbNewLine _
                     & myerror.StackTrace & vbNewLine _
                     & myerror.Source
-            conCopyM_Exec.Close()
+            conMySqlDet.Close()
+            conDM_DR.Close()
         End Try
     End Function
 

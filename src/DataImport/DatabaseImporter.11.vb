@@ -98,7 +98,7 @@ Namespace DataImport
                 ' Reset so that the test below reflects only the outcome of ConnectMSSQL.
                 _Error = False
                 ConnectMSSQL()
-                If _Error = True Then Exit Sub
+                If _Error = True Then conMySQLWeb.Close() : Exit Sub
             End If
             ' CopyMasterBaseName is used in three-part names, so that database must be reachable
             ' from the conCopyM_Exec connection.
@@ -142,7 +142,7 @@ Namespace DataImport
                     PCH("Update Clients from CM: " & k)
                     ' Добавляем новых клиентов (которых ещё нет у нас)
                     MSSQLCommand1.CommandText = "INSERT INTO Clients (ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email, Locked, Comments, ClientNum, ModifDate, IsVisible, NeedSigning) " & _
-                                                "SELECT ClientName, ClientType, Boss, '' as Mobile, Telephone, City, Street, IndexCode, Fax, Email, Status, CommentsStatus, ClientNum, ModifDate, 1, IsConfirmDelivery FROM " & CopyMasterBaseName & ".dbo.Clients AS CM " & _
+                                                "SELECT ClientName, CASE WHEN ClientType = 0 THEN 1 ELSE ClientType END, Boss, '' as Mobile, Telephone, City, Street, IndexCode, Fax, Email, Status, CommentsStatus, ClientNum, ModifDate, 1, IsConfirmDelivery FROM " & CopyMasterBaseName & ".dbo.Clients AS CM " & _
                                                 "WHERE ClientNum NOT IN (SELECT ClientNum FROM Clients) "
                     k = MSSQLCommand1.ExecuteNonQuery
                     PCH("Insert Clients from CM: " & k)
@@ -191,11 +191,13 @@ Namespace DataImport
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error! Error N " & mssqlexc.Number & vbCrLf & mssqlexc.Message & vbCrLf & mssqlexc.Procedure
                 PCH(_ErrorText, True)
+                conMySQLWeb.Close()
                 Exit Sub
             Catch ex As Exception
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
                 PCH(_ErrorText, True)
+                conMySQLWeb.Close()
                 Exit Sub
             Finally
                 MSSQLAdapter.Dispose()
@@ -226,7 +228,12 @@ Namespace DataImport
                             ' example, 10:00:00 against 10:00:01 is not sent, but 10:00:00 against
                             ' 10:00:02 is. Style 120 below drops milliseconds, so the web copy
                             ' never holds the fractional part of the local date.
-                            IsInsertRow = IIf((Math.Abs(DateDiff(DateInterval.Second, ModifDateWeb, ModifDateLoc))) > 1, True, False)
+                            If IsDBNull(ModifDateWeb) OrElse IsDBNull(ModifDateLoc) Then
+                                ' A missing date differs from any date, but not from another missing one.
+                                IsInsertRow = Not (IsDBNull(ModifDateWeb) AndAlso IsDBNull(ModifDateLoc))
+                            Else
+                                IsInsertRow = IIf((Math.Abs(DateDiff(DateInterval.Second, ModifDateWeb, ModifDateLoc))) > 1, True, False)
+                            End If
                             ' A client hidden locally but visible on the web is sent even when the
                             ' dates match. This is how the hides made in the CM step reach the
                             ' web, because that step leaves ModifDate untouched.
@@ -332,16 +339,17 @@ Namespace DataImport
                 Catch MySQLexc As MySqlException
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "MySQL Error!" & vbCrLf & MySQLexc.Message & vbCrLf & MySQLexc.StackTrace & vbCrLf & MySQLexc.Source & vbCrLf & sql
-                    conMySQL.Close()
+                    conMySQLWeb.Close()
                     Exit Sub
                 Catch mssqlexc As System.Data.SqlClient.SqlException
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "Error! Error N " & mssqlexc.Number & vbCrLf & mssqlexc.Message & vbCrLf & mssqlexc.Procedure & vbCrLf & sql
+                    conMySQLWeb.Close()
                     Exit Sub
                 Catch ex As Exception
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "MySQL Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source & vbCrLf & sql
-                    conMySQL.Close()
+                    conMySQLWeb.Close()
                     Exit Sub
                 End Try
 
@@ -375,7 +383,11 @@ Namespace DataImport
                             Dim ModifDateLoc = row(1)
                             ' Same one-second tolerance as the send branch. There is no visibility
                             ' check here; visibility is handled in its own pass below.
-                            IsInsertRow = IIf((Math.Abs(DateDiff(DateInterval.Second, ModifDateWeb, ModifDateLoc))) > 1, True, False)
+                            If IsDBNull(ModifDateWeb) OrElse IsDBNull(ModifDateLoc) Then
+                                IsInsertRow = Not (IsDBNull(ModifDateWeb) AndAlso IsDBNull(ModifDateLoc))
+                            Else
+                                IsInsertRow = IIf((Math.Abs(DateDiff(DateInterval.Second, ModifDateWeb, ModifDateLoc))) > 1, True, False)
+                            End If
                         End If
                         CountRowCheck += 1
                         If IsInsertRow = True Then
@@ -458,14 +470,13 @@ Namespace DataImport
                                     PCH("Error update Client. ID: " & ID & vbCrLf & mssqlexc.Message)
                                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                                     _ErrorText &= "MS SQL Error! Error N " & mssqlexc.Number & vbCrLf & mssqlexc.Message & vbCrLf & mssqlexc.Procedure & vbCrLf & MSSQLCommand1.CommandText
-                                    conCopyM_Exec.Close()
                                 Catch ex As Exception
                                     PCH("Error update Client. ID: " & ID & vbCrLf & ex.Message)
                                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                                     _ErrorText &= "MS SQL Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
-                                    conCopyM_Exec.Close()
                                 End Try
                             End If
+                            MySQLreader.Close()
                         End If
                     Next
                     PCH("Check records:" & CountRowCheck)
@@ -504,16 +515,19 @@ Namespace DataImport
                 Catch MySQLexc As MySqlException
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "Error!" & vbCrLf & "conMySQL ExecuteReader" & vbCrLf & MySQLexc.Message & vbCrLf & MySQLexc.StackTrace & vbCrLf & MySQLexc.Source
+                    conMySQLWeb.Close()
                     Exit Sub
                 Catch mssqlexc As System.Data.SqlClient.SqlException
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "MS SQL Error! Error N " & mssqlexc.Number & vbCrLf & mssqlexc.Message & vbCrLf & mssqlexc.Procedure & vbCrLf & MSSQLCommand1.CommandText
                     conCopyM_Exec.Close()
+                    conMySQLWeb.Close()
                     Exit Sub
                 Catch ex As Exception
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                     _ErrorText &= "MS SQL Error!" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
                     conCopyM_Exec.Close()
+                    conMySQLWeb.Close()
                     Exit Sub
                 End Try
 

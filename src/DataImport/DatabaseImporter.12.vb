@@ -90,7 +90,7 @@ Partial Public Class DatabaseImporter
                 cmdCopyM.CommandText = _
                     "INSERT INTO Clients (ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode," & _
                     " Fax, Email, Locked, Comments, ClientNum, ModifDate, IsVisible, NeedSigning) " & _
-                    "SELECT ClientName, ClientType, Boss, '' as Mobile, Telephone, City, Street, IndexCode, Fax, Email, Status," & _
+                    "SELECT ClientName, CASE WHEN ClientType = 0 THEN 1 ELSE ClientType END, Boss, '' as Mobile, Telephone, City, Street, IndexCode, Fax, Email, Status," & _
                     " CommentsStatus, ClientNum, ModifDate, 1, IsConfirmDelivery " & _
                     "FROM " & CopyMasterBaseName & ".dbo.Clients AS CM " & _
                     "WHERE ClientNum NOT IN (SELECT ClientNum FROM Clients) "
@@ -145,7 +145,7 @@ Partial Public Class DatabaseImporter
                 Application.DoEvents()
                 ShowLog()
 
-                updDate = Now
+                updDate = GetSQLServerTime(Now)
                 cmdCopyM1.CommandText = _
                     "SELECT ID, UpdateDate FROM Clients " & _
                     "WHERE UpdateDate >= '" & LastCheckClients & "' ORDER BY ID "
@@ -160,6 +160,7 @@ Partial Public Class DatabaseImporter
                         conCopyM1 = Nothing
                         cmdCopyM1.Cancel()
                         _ErrorText &= "Terminate!"
+                        conMySQLMain.Close()
                         Exit Sub
                     End If
 
@@ -342,7 +343,7 @@ Partial Public Class DatabaseImporter
                 cmdCopyM.Parameters.AddWithValue("@Locked", newValues(11))
                 cmdCopyM.Parameters.AddWithValue("@Comments", IIf(newValues(12) = "NULL", DBNull.Value, CStr(newValues(12))))
                 cmdCopyM.Parameters.AddWithValue("@ClientNum", newValues(14))
-                cmdCopyM.Parameters.AddWithValue("@ModifDate", Format(newValues(13), "yyyy-MM-dd HH:mm:ss"))
+                cmdCopyM.Parameters.AddWithValue("@ModifDate", Format(newValues(13), "yyyyMMdd HH:mm:ss"))
                 cmdCopyM.Parameters.AddWithValue("@IsVisible", newValues(15))
                 cmdCopyM.Parameters.AddWithValue("@NeedSigning", newValues(16))
                 cmdCopyM.ExecuteNonQuery()
@@ -387,6 +388,7 @@ Finish:
         Application.DoEvents()
 
 EndSub:
+        conMySQLMain.Close()
     End Sub
 
 End Class

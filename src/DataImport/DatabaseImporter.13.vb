@@ -110,12 +110,12 @@ Partial Public Class DatabaseImporter
             myWebResponse.Close()
 
         Catch e2 As UriFormatException
-            Console.WriteLine(e2.Message)
+            PCH(e2.Message, True, False)
         Catch e As WebException
-            Console.WriteLine(e.Message)
+            PCH(e.Message, True, False)
 
         Catch e As IOException
-            Console.WriteLine(e.Message)
+            PCH(e.Message, True, False)
 
         End Try
     End Sub

@@ -224,6 +224,7 @@ Partial Public Class DatabaseImporter
             End If
             _Error = False
         Catch SqlexError As SqlException
+            _Error = True
             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText &= "Error! Error N " & SqlexError.Number & vbCrLf & _
                 SqlexError.Message & vbCrLf & SqlexError.Procedure
@@ -238,6 +239,7 @@ Partial Public Class DatabaseImporter
             Call PCH(_ErrorText, True, False)
 
         Catch ex As Exception
+            _Error = True
             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText &= "Error!" & vbCrLf & ex.Message & vbCrLf & _
                 ex.StackTrace & vbCrLf & ex.Source
@@ -280,6 +282,7 @@ Partial Public Class DatabaseImporter
             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText &= "Error! ReceiptClientsDM" & vbCrLf & vbCrLf & _
                 ex.Message & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
+            Exit Sub
         End Try
 
         If conCopyM_Exec Is Nothing OrElse conCopyM_Exec.State <> ConnectionState.Open Then
@@ -322,7 +325,7 @@ Partial Public Class DatabaseImporter
                                         " AND ClientsDM.ID = " & ID & " AND ClientsDM.UpdateDate < '" & strModifDate & "' " & _
                                         "ELSE " & _
                                         "INSERT INTO " & CopyMasterBaseName & ".dbo.ClientsDM (ID, ClientID, UpdateDate) " & _
-                        "SELECT TOP 1 " & ID & " AS ID, ClientID, '20161107 13:26:00' FROM " & CopyMasterBaseName & ".dbo.Clients WHERE ClientNum = " & ClientNum
+                        "SELECT TOP 1 " & ID & " AS ID, ClientID, '" & strModifDate & "' FROM " & CopyMasterBaseName & ".dbo.Clients WHERE ClientNum = " & ClientNum
 
                 SqlCmdWrite.CommandText = CommandText
                 SqlCmdWrite.ExecuteNonQuery()

@@ -75,12 +75,12 @@ Partial Public Class DatabaseImporter
                 ' UpdateDate is older than this change, so re-reading overlapping rows never
                 ' rewinds it. It also needs a Clients row with the same ClientNum, or nothing
                 ' changes. The INSERT takes one client when ClientNum repeats, none when it is
-                ' missing, and stamps a fixed UpdateDate literal. OrderID and ClientNum come from
+                ' missing, and stamps this change's date. OrderID and ClientNum come from
                 ' CInt, so only integers are concatenated.
                 sSQL = "IF EXISTS(SELECT [ID] FROM " & CopyMasterBaseName & ".dbo.ClientsDM WHERE [ID] = " & OrderID & ") " _
                                 & "UPDATE " & CopyMasterBaseName & ".dbo.ClientsDM SET ClientID = CM.ClientID, UpdateDate = '" & CheckString & "' FROM " & CopyMasterBaseName & ".dbo.Clients AS CM " _
                                         & "WHERE CM.ClientNum = " & ClientNum & " AND ClientsDM.ID = " & OrderID & " AND ClientsDM.UpdateDate < '" & CheckString & "' " _
-                                & "ELSE INSERT INTO " & CopyMasterBaseName & ".dbo.ClientsDM (ID, ClientID, UpdateDate) SELECT TOP 1 " & OrderID & " AS ID, ClientID, '20161107 13:26:00' FROM " & CopyMasterBaseName & ".dbo.Clients WHERE ClientNum = " & ClientNum
+                                & "ELSE INSERT INTO " & CopyMasterBaseName & ".dbo.ClientsDM (ID, ClientID, UpdateDate) SELECT TOP 1 " & OrderID & " AS ID, ClientID, '" & CheckString & "' FROM " & CopyMasterBaseName & ".dbo.Clients WHERE ClientNum = " & ClientNum
                 cmdMSI.CommandText = sSQL
                 cmdMSI.ExecuteNonQuery()
                 i += 1
@@ -197,7 +197,7 @@ lblEndSub:
                                 & " GROUP BY Orders.ProjectID, Projects.ProjectName, Orders.ClientID ORDER BY Orders.ProjectID; " _
                                 & " " & vbNewLine _
                 & "UPDATE ProjectsCM SET LastDate = CM.LastDate, UpdateDate = GETDATE() " & vbNewLine _
-                                & "FROM ProjectsCM INNER JOIN (SELECT Orders.ProjectID, ISNULL(Projects.ProjectName, N'כללי') AS ProjectName, Orders.ClientID, MAX(Orders.OrderDate) AS LastDate FROM " & CopyMasterBaseName & ".dbo.Orders LEFT JOIN " & CopyMasterBaseName & ".dbo.Projects ON Orders.ProjectID = Projects.ProjectID WHERE (Orders.OrderDate > '" & Format(LastCheck, "yyyyMMdd HH:mm:ss") & "') GROUP BY Orders.ProjectID, Projects.ProjectName, Orders.ClientID ) AS CM ON ProjectsCM.ProjectID = CM.ProjectID WHERE ProjectsCM.LastDate < CM.LastDate"
+                                & "FROM ProjectsCM INNER JOIN (SELECT Orders.ProjectID, ISNULL(Projects.ProjectName, N'כללי') AS ProjectName, Orders.ClientID, MAX(Orders.OrderDate) AS LastDate FROM " & CopyMasterBaseName & ".dbo.Orders LEFT JOIN " & CopyMasterBaseName & ".dbo.Projects ON Orders.ProjectID = Projects.ProjectID WHERE (Orders.OrderDate > '" & Format(LastCheck, "yyyyMMdd HH:mm:ss") & "') GROUP BY Orders.ProjectID, Projects.ProjectName, Orders.ClientID ) AS CM ON ProjectsCM.ProjectID = CM.ProjectID AND ProjectsCM.ClientID = CM.ClientID WHERE ProjectsCM.LastDate < CM.LastDate"
             i = cmdMSI.ExecuteNonQuery()
             PCH("ProjectsCM updated! - " & i, True, False)
 

@@ -290,6 +290,7 @@ Namespace DataImport
                 Me._ErrorText = Me._ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
                 Me._ErrorText = Me._ErrorText + "Error!" + vbCrLf + vbCrLf + ex.Message + vbCrLf + ex.StackTrace + vbCrLf + ex.Source
             Catch ex As SqlException
+                Me._Error = True
                 Me._ErrorText = Me._ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
                 Me._ErrorText = Me._ErrorText + "Error! Error N " + ex.Number.ToString + vbCrLf + ex.Message + vbCrLf + ex.Procedure
                 Exit Sub
@@ -299,7 +300,7 @@ Namespace DataImport
                 Me._ErrorText = Me._ErrorText + "Error!" + vbCrLf + vbCrLf + ex.Message + vbCrLf + ex.StackTrace + vbCrLf + ex.Source
             End Try
 
-            mySqlComm.Dispose()
+            If mySqlComm IsNot Nothing Then mySqlComm.Dispose()
 
 
         End Sub

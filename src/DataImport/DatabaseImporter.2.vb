@@ -129,6 +129,7 @@ Partial Public Class DatabaseImporter
             ' cleanup.
             If LastSendID >= _localMaxID Then
                 PCH("Not found new updates!", True, False)
+                conCopyM_Exec2.Close()
                 Exit Sub
             End If
 
@@ -165,12 +166,12 @@ Partial Public Class DatabaseImporter
             Catch ex1 As SqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "MS SQL Error! Error N " & CStr(ex1.Number) & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
-                conCopyM_Exec.Close()
+                conCopyM_Exec2.Close()
                 Exit Sub
             Catch ex As Exception
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "MS SQL Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
-                conCopyM_Exec.Close()
+                conCopyM_Exec2.Close()
                 Exit Sub
             End Try
 
@@ -269,12 +270,14 @@ Partial Public Class DatabaseImporter
                             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText &= "MySQL Error!" & vbNewLine & ex1.Message & vbNewLine & ex1.StackTrace & vbNewLine & ex1.Source & vbNewLine & QueryMySQL
                             conMySQL.Close()
+                            conCopyM_Exec2.Close()
                             Exit Sub
 
                         Catch ex As Exception
                             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText &= "MySQL Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source & vbNewLine & QueryMySQL
                             conMySQL.Close()
+                            conCopyM_Exec2.Close()
                             Exit Sub
                         End Try
                 End Select

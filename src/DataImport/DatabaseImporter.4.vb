@@ -80,7 +80,7 @@ Partial Public Class DatabaseImporter
                                         " FROM LogUpdate" & _
                                         " WHERE TableID " & IIf(IsCenter, " <> 2 ", " = 2 ") & _
                                         " AND UpdateDate > '" & Left(LastDeleteTime, 4) & "-" & Mid(LastDeleteTime, 5, 2) & "-" & Mid(LastDeleteTime, 7) & "'" & _
-                                        " ORDER BY ModifDate"
+                                        " ORDER BY UpdateDate"
 
             Try
                 MySQLReader = MySQLCommand1.ExecuteReader
@@ -140,6 +140,7 @@ Partial Public Class DatabaseImporter
                     Try
                         SQLCommand1.Parameters.Clear()
                         SQLCommand1.Parameters.AddWithValue("@KeyValue", RecordField(2))
+                        SQLText = ""
                         Select Case RecordField(1)
                             Case TablesDM.Orders
                                 ' One order key removes both the order and its data rows in a
@@ -158,20 +159,17 @@ Partial Public Class DatabaseImporter
                         'SQL выполняем
                         SQLCommand1.CommandText = SQLText
                         PCH(SQLText, True, False)
-                        NewMaxID = SQLCommand1.ExecuteScalar
+                        If SQLText <> "" Then NewMaxID = SQLCommand1.ExecuteScalar
                     Catch ex As SqlException
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "MS SQL Error! Error N " & ex.Number & vbCrLf & _
                                         ex.Message & vbCrLf & _
                                         ex.Procedure
-                        ' Only this ErrorCode lets the loop go on to the next row. Any other
-                        ' closes the reader and connection and ends the run, leaving
-                        ' LastDeleteTime at the last checkpoint.
-                        If ex.ErrorCode <> -2146232060 Then
-                            MySQLReader.Close()
-                            conCopyM_Exec.Close()
-                            Exit Sub
-                        End If
+                        ' Any server error closes the reader and connection and ends the run,
+                        ' leaving LastDeleteTime at the last checkpoint.
+                        MySQLReader.Close()
+                        conCopyM_Exec.Close()
+                        Exit Sub
                     Catch ex As Exception
                         MySQLReader.Close()
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
@@ -287,8 +285,9 @@ Partial Public Class DatabaseImporter
                     SQLCommand1.Parameters.AddWithValue("@ClientTypeID", RecordField(2))
                     SQLCommand1.Parameters.AddWithValue("@Locked", RecordField(11))
                     SQLCommand1.Parameters.AddWithValue("@ClientNum", RecordField(14))
-                    ' ModifDate is sent as text in the yyyy-MM-dd HH:mm:ss form.
-                    SQLCommand1.Parameters.AddWithValue("@ModifDate", Format(RecordField(13), "yyyy-MM-dd HH:mm:ss"))
+                    ' ModifDate is sent as text in the yyyyMMdd HH:mm:ss form, which SQL Server reads
+                    ' the same way under any language setting.
+                    SQLCommand1.Parameters.AddWithValue("@ModifDate", Format(RecordField(13), "yyyyMMdd HH:mm:ss"))
 
                     ' This is an upsert that keeps the web ID. Inserting an explicit ID needs
                     ' IDENTITY_INSERT, and SQL Server allows it ON for only one table per session.

@@ -322,10 +322,10 @@ Namespace DataImport
 
                             If VersionLoaderDM_Server > VersionLoaderDM Then
                                 objFTP.DownloadFile(objFTP.FilesFTP(I), appDir & "\LoaderDM_new.exe")
+                                VersionLoaderDM = VersionLoaderDM_Server
                                 PCH("New version LoaderDM download complete!", True, False)
                             Else
                                 PCH("This is last version LoaderDM!", True, False)
-                                Exit For
                             End If
                         End If
                     End If
@@ -337,9 +337,8 @@ Namespace DataImport
                     If File.Exists(appDir & "\LoaderDM_old.exe") Then
                         File.Delete(appDir & "\LoaderDM_old.exe")
                     End If
-                    File.Move(appDir & "\LoaderDM.exe", appDir & "\LoaderDM_old.exe") 'Текущий обновляльщик переименуем в LoaderDM_old.exe
+                    If File.Exists(appDir & "\LoaderDM.exe") Then File.Move(appDir & "\LoaderDM.exe", appDir & "\LoaderDM_old.exe") 'Текущий обновляльщик переименуем в LoaderDM_old.exe
                     File.Move(appDir & "\LoaderDM_new.exe", appDir & "\LoaderDM.exe") 'Новый обновляльщик переименуем в текущий
-                    VersionLoaderDM = If(IsNumeric(VersionLoaderDM_ServerStr), CLng(VersionLoaderDM_ServerStr), VersionLoaderDM)
                 End If
 
                 VersionLoaderDMStr = "LoaderDM_" & VersionLoaderDM & ".exe"
@@ -394,7 +393,8 @@ Namespace DataImport
                 For I = 0 To objFTP.FilesFTP.Length - 1
                     If objFTP.FilesFTP(I).Length > 13 AndAlso _
                         InStr(objFTP.FilesFTP(I), ".") > 1 AndAlso _
-                        InStr(objFTP.FilesFTP(I), "_") > 1 Then
+                        InStr(objFTP.FilesFTP(I), "_") > 1 AndAlso _
+                        InStr(objFTP.FilesFTP(I), "/") = 0 AndAlso InStr(objFTP.FilesFTP(I), "\") = 0 Then
 
 
                         FN_Version = Left(objFTP.FilesFTP(I), InStrRev(objFTP.FilesFTP(I), ".") - 1)

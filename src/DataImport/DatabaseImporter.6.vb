@@ -52,7 +52,7 @@ Partial Public Class DatabaseImporter
             Dim FilesDiskInfo_Copy(0) As FI
 
             For i = 0 To objFTP.FilesFTP.Length - 1
-                If objFTP.FilesFTP(i).Length > 13 Then
+                If objFTP.FilesFTP(i).Length > 13 AndAlso InStr(objFTP.FilesFTP(i), "/") = 0 AndAlso InStr(objFTP.FilesFTP(i), "\") = 0 Then
                     If Not System.IO.File.Exists(currdir & "\" & objFTP.FilesFTP(i)) Then
                         Ctrl += 1
                         ReDim Preserve FilesDiskInfo_Copy(Ctrl)
@@ -126,7 +126,7 @@ Partial Public Class DatabaseImporter
 
             comGetData.CommandText = "UPDATE Param SET ParamValue = @ParamValue " &
                                      IIf(ModifDateInWebParamFound = 1, ", ModifDate = now() ", "") &
-                                     "WHERE ParamName LIKE @ParamName AND ParamValue NOT LIKE @ParamValue "
+                                     "WHERE ParamName = @ParamName AND ParamValue <> @ParamValue "
             comGetData.ExecuteNonQuery()
 
 
@@ -158,7 +158,7 @@ Partial Public Class DatabaseImporter
             comGetData.Parameters.AddWithValue("@ParamName", If(ParamName, ""))
             comGetData.Parameters.AddWithValue("@ParamValue", If(DefaultValue, ""))
             comGetData.Parameters.AddWithValue("@Comment", If(Comment, ""))
-            comGetData.CommandText = "SELECT ParamValue FROM Param WHERE ParamName LIKE @ParamName "
+            comGetData.CommandText = "SELECT ParamValue FROM Param WHERE ParamName = @ParamName "
             Dim Params = comGetData.ExecuteScalar
             If IsDBNull(Params) OrElse Params Is Nothing Then
                 Params = DefaultValue
@@ -207,21 +207,23 @@ Partial Public Class DatabaseImporter
         cmd.Parameters.AddWithValue("@Name", If(ParamName, ""))
         cmd.Parameters.AddWithValue("@Value", DefaultValue)
         If Create Then
-            cmd.CommandText = "IF NOT EXISTS(SELECT [ID] FROM GlobalSettings WHERE [Name] LIKE @Name) INSERT INTO GlobalSettings ([Name], [Value], Modified) VALUES (@Name, @Value, getdate()) " &
-                              "SELECT [Value] FROM GlobalSettings WHERE [Name] LIKE @Name"
+            cmd.CommandText = "IF NOT EXISTS(SELECT [ID] FROM GlobalSettings WHERE [Name] = @Name) INSERT INTO GlobalSettings ([Name], [Value], Modified) VALUES (@Name, @Value, getdate()) " &
+                              "SELECT [Value] FROM GlobalSettings WHERE [Name] = @Name"
         Else
-            cmd.CommandText = "IF EXISTS(SELECT [ID] FROM GlobalSettings WHERE [Name] LIKE @Name) " &
-                              "SELECT [Value] FROM GlobalSettings WHERE [Name] LIKE @Name " &
+            cmd.CommandText = "IF EXISTS(SELECT [ID] FROM GlobalSettings WHERE [Name] = @Name) " &
+                              "SELECT [Value] FROM GlobalSettings WHERE [Name] = @Name " &
                               "ELSE " &
                               "SELECT @Value "
         End If
 
         Try
             Dim Params = cmd.ExecuteScalar
-            ParamRead = IIf(IsDBNull(Params), Replace(CStr(Params), "''", "'"), Params)
+            ParamRead = If(IsDBNull(Params), ParamRead, Replace(CStr(Params), "''", "'"))
         Catch ye As SqlException
+            _Error = True
             PCH(ye.Message, , False)
         Catch ex As Exception
+            _Error = True
             PCH(ex.Message, , False)
         End Try
 
@@ -242,7 +244,7 @@ Partial Public Class DatabaseImporter
         cmd.Parameters.AddWithValue("@Name", ParamName)
         cmd.Parameters.AddWithValue("@Value", ParamValue)
 
-        cmd.CommandText = "IF EXISTS(SELECT [ID] FROM GlobalSettings WHERE [Name] LIKE @Name) UPDATE GlobalSettings SET [Value] = @Value, Modified = getdate() WHERE  [Name] LIKE @Name Else INSERT INTO GlobalSettings ([Name], [Value], Modified) VALUES (@Name, @Value, getdate()) "
+        cmd.CommandText = "IF EXISTS(SELECT [ID] FROM GlobalSettings WHERE [Name] = @Name) UPDATE GlobalSettings SET [Value] = @Value, Modified = getdate() WHERE  [Name] = @Name Else INSERT INTO GlobalSettings ([Name], [Value], Modified) VALUES (@Name, @Value, getdate()) "
 
         Try
             cmd.ExecuteNonQuery()
@@ -256,8 +258,11 @@ Partial Public Class DatabaseImporter
     '' Synchro Parameters from center to otherly
     Private Sub CheckSynchroParamFromCenter(ByVal ParamName As String, Optional ByVal Comment As String = "")
         Try
+            _Error = False
             Dim WEB As String = GetParamWEB(ParamName, "").Trim
             Dim SQL As String = GetParamSQL(ParamName, "").Trim
+            ' A failed read leaves its empty default, which must not overwrite the other side.
+            If _Error Then Exit Sub
 
             If ModuleMain.IsCenter Then
                 If WEB <> SQL Then

@@ -154,6 +154,7 @@ Partial Public Class DatabaseImporter
             End Try
 
             iUpdateLog = 0
+            CallDeliveriesID = LastTransferClosedID
 
             Do While DataReaderDR.Read
 
@@ -322,11 +323,13 @@ Partial Public Class DatabaseImporter
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText = _ErrorText + "Error! Error N " + CStr(ex.Number) + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.Procedure
                     conCopyM_Exec.Close()
+                    ConnectionDR.Close()
                     Exit Sub
                 Catch ex As Exception
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText = _ErrorText + "Error!" + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.StackTrace + ControlChars.CrLf + ex.Source
                     conCopyM_Exec.Close()
+                    ConnectionDR.Close()
                     Exit Sub
                 End Try
 
@@ -354,11 +357,13 @@ Partial Public Class DatabaseImporter
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText = _ErrorText + "Error! Error N " + CStr(ex.Number) + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.Procedure
                     conCopyM_Exec.Close()
+                    ConnectionDR.Close()
                     Exit Sub
                 Catch ex As Exception
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText = _ErrorText + "Error!" + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.StackTrace + ControlChars.CrLf + ex.Source
                     conCopyM_Exec.Close()
+                    ConnectionDR.Close()
                     Exit Sub
                 End Try
 
@@ -377,6 +382,7 @@ Partial Public Class DatabaseImporter
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
                     _ErrorText = _ErrorText + "MySQL Error!" + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.StackTrace + ControlChars.CrLf + ex.Source + ControlChars.CrLf + Com
                     conMySQL.Close()
+                    ConnectionDR.Close()
                     Exit Sub
                 End Try
 
@@ -407,9 +413,10 @@ Partial Public Class DatabaseImporter
 
             DataReaderDR.Close()
             DataReaderDR = Nothing
+            ConnectionDR.Close()
 
-            ' This stores the last NN read. If the reader returned no rows, CallDeliveriesID is
-            ' still 0, so 0 is stored.
+            ' This stores the last NN read. If the reader returned no rows, CallDeliveriesID still
+            ' holds the resume point it started from, so that is stored again.
             SetParamSQL("LastTransferClosedID", CStr(CallDeliveriesID), "   ")
 
             PCH("LastTransferClosedID " + CStr(CallDeliveriesID), True, False)

@@ -233,9 +233,9 @@ Namespace DataImport
             MyDataReader.Close()
             MyDataReader = Nothing
 
-            ' Write the new ending time into the params table
+            ' Write the new ending time into the params table, unless a row stopped the loop
 
-            SetParamSQL("LastTransferReceipt", Format(transfDate, "yyyyMMdd HH:mm:ss"), "   ")
+            If Not _Error Then SetParamSQL("LastTransferReceipt", Format(transfDate, "yyyyMMdd HH:mm:ss"), "   ")
             PCH("Receipt CallDeliveries " & _CountLoadRecords & " records!", True, False)
 
             Application.DoEvents()
@@ -468,11 +468,13 @@ Namespace DataImport
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error! Error N " & ex.Number & vbNewLine & ex.Message & vbNewLine & ex.Procedure
                         conCopyM_Exec.Close()
+                        conSQLCopyMS.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
                         conCopyM_Exec.Close()
+                        conSQLCopyMS.Close()
                         Exit Sub
                     End Try
 
@@ -502,11 +504,13 @@ Namespace DataImport
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error! Error N " & ex.Number & vbNewLine & ex.Message & vbNewLine & ex.Procedure
                         conCopyM_Exec.Close()
+                        conSQLCopyMS.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
                         conCopyM_Exec.Close()
+                        conSQLCopyMS.Close()
                         Exit Sub
                     End Try
 
@@ -524,11 +528,13 @@ Namespace DataImport
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error! Error N " & ex.Number & vbNewLine & ex.Message & vbNewLine & ex.Procedure
                         conCopyM_Exec.Close()
+                        conSQLCopyMS.Close()
                         Exit Sub
                     Catch ex As Exception
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "Error!" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace & vbNewLine & ex.Source
                         conCopyM_Exec.Close()
+                        conSQLCopyMS.Close()
                         Exit Sub
                     End Try
 
@@ -577,6 +583,7 @@ Namespace DataImport
 
                 MSSQLDataReader.Close()
                 MSSQLDataReader = Nothing
+                conSQLCopyMS.Close()
 
                 ReturnCode -= 10000
 

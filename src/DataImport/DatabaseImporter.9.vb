@@ -280,6 +280,7 @@ Partial Public Class DatabaseImporter
 
         Catch ex As MySql.Data.MySqlClient.MySqlException
 
+            _Error = True
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText & "Error!" & vbNewLine
             _ErrorText = _ErrorText & "conMySQL ExecuteReader" & vbNewLine
@@ -297,6 +298,7 @@ Partial Public Class DatabaseImporter
 
         Catch ex As Exception
 
+            _Error = True
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText & "MS SQL Error!" & vbNewLine
             _ErrorText = _ErrorText & ex.Message & vbNewLine
@@ -374,6 +376,7 @@ Partial Public Class DatabaseImporter
                 BuldRecordID = SQLCommand1.ExecuteScalar
                 SQLCommand1.Parameters.Clear()
             Catch ex As SqlClient.SqlException
+                _Error = True
                 _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText = _ErrorText & "MS SSL Error! Error N " & ex.Number & vbNewLine
                 _ErrorText = _ErrorText & ex.Message & vbNewLine
@@ -389,6 +392,7 @@ Partial Public Class DatabaseImporter
                 Exit Sub
 
             Catch ex As Exception
+                _Error = True
                 _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
                 _ErrorText = _ErrorText & "MS SQL Error!" & vbNewLine
                 _ErrorText = _ErrorText & ex.Message & vbNewLine

@@ -200,7 +200,7 @@ Partial Public Class DatabaseImporter
             _Error = True
             _ErrorText = _ErrorText & Format(Now, "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText & "Error!" & vbCrLf & "conCopyM_Exec.Open()" & vbCrLf & ex.Message() & vbCrLf & ex.StackTrace & vbCrLf & ex.Source
-            Throw ex
+            Exit Sub
         End Try
         SQLCommand1.Connection = conCopyM_Exec
         SQLCommand1.CommandType = CommandType.Text

@@ -38,8 +38,8 @@ Public Class CenterTests
     dm.ReceiptLocClientsDM()
     Assert.Equal("", dm.ErrorText)
     dm.Dispose()
-    ' A new link takes the code's fixed date; 11 is older and follows, 13 is newer and stays; 12 and 21 are left out.
-    Assert.Equal({"10 70 2016-11-07 13:26:00", "11 80 now", "13 99 2100-01-01 00:00:00", "20 70 2016-11-07 13:26:00"},
+    ' A new link takes its order's date; 11 is older and follows, 13 is newer and stays; 12 and 21 are left out.
+    Assert.Equal({"10 70 now", "11 80 now", "13 99 2100-01-01 00:00:00", "20 70 now"},
                  Rows(CopyMasterBase, "ID, ClientID, IF(ABS(TIMESTAMPDIFF(MINUTE, UpdateDate, NOW())) < 5, 'now', UpdateDate)", "ClientsDM", "ID"))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckClientsDM"))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckLocClientsDM"))
