@@ -44,6 +44,7 @@ Public Class ClientTests
     Client(LocalBase, 5, "unchanged", 104, "2024-01-01 10:00:00", 1, "2022-01-01 00:00:00")
     CMClient(100, "renamed in CM", "2024-03-01 10:00:00")
     CMClient(101, "new in CM", "2024-03-01 11:00:00")
+    Query(CopyMasterBase, "UPDATE Clients SET ClientType = 0 WHERE ClientNum = 101")
     CMClient(103, "hidden", "2024-01-01 10:00:00")
     CMClient(104, "unchanged", "2024-01-01 10:00:00")
     Dim dm = InitializedImporter()
@@ -57,6 +58,8 @@ Public Class ClientTests
     Assert.Matches("^4 hidden \S+ \S+ 1$", web(2))
     Assert.Equal("6 new in CM 2024-03-01 11:00:00 1", web(3))
     Assert.Equal(web.Concat({"5 unchanged 2024-01-01 10:00:00 1"}).OrderBy(Function(s) s), Clients(LocalBase))
+    ' A new CopyMaster client of type 0 comes in as type 1, as an update would make it.
+    Assert.Equal(1, Scalar(LocalBase, "SELECT ClientTypeID FROM Clients WHERE ClientNum = 101"))
     Assert.NotEqual("20230101 00:00:00", LocalParam("LastCheckClients"))
   End Sub
 
@@ -78,13 +81,25 @@ Public Class ClientTests
     ResetDatabases(Branch:=1)
     UseSettings()
     SeedBothSides()
+    ' A local client without a date differs from the web's dated copy.
+    Client(LocalBase, 7, "local 7", 7, Nothing, 1)
+    Client(WebBase, 7, "web 7", 7, "2024-01-01 10:00:00", 1)
     Dim dm = InitializedImporter()
     dm.CheckClients_FULL()
     Assert.Equal("", dm.ErrorText)
     dm.Dispose()
     Assert.Equal({"1 web 1 2024-01-01 10:00:01 1", "2 local 2 2024-01-01 10:00:00 1", "3 local 3 2024-01-01 10:00:00 1",
-                  "4 local 4 2024-01-01 10:00:00 0", "5 web 5 2024-01-01 10:00:00 1", "6 web 6 2024-01-01 10:00:00 1"}, Clients(WebBase))
+                  "4 local 4 2024-01-01 10:00:00 0", "5 web 5 2024-01-01 10:00:00 1", "6 web 6 2024-01-01 10:00:00 1", "7 local 7 1"}, Clients(WebBase))
     Assert.NotNull(LocalParam("LastCheckClients_FULL"))
+
+    ' Taking CopyMaster's clients in, a new one of type 0 comes in as type 1.
+    SyncDM.IsImportClientsFromCM = True
+    CMClient(8, "type 0", "2024-01-01 10:00:00")
+    Query(CopyMasterBase, "UPDATE Clients SET ClientType = 0")
+    dm = InitializedImporter()
+    dm.CheckClients_FULL()
+    dm.Dispose()
+    Assert.Equal(1, Scalar(LocalBase, "SELECT ClientTypeID FROM Clients WHERE ClientNum = 8"))
   End Sub
 
   <Fact>
@@ -92,6 +107,8 @@ Public Class ClientTests
     ResetDatabases(Branch:=2)
     WriteSettings()
     SeedBothSides()
+    ' A web client the office cannot store (a name longer than its column) is skipped, and the rest go on.
+    Web("UPDATE Clients SET ClientName = REPEAT('x', 150) WHERE ID = 2")
     Dim form As SyncDM.frmMain = StartMainForm()
     Try
       form.SynchroClientsToolStripMenuItem.PerformClick()
@@ -99,7 +116,7 @@ Public Class ClientTests
       form.Dispose()
     End Try
     Assert.Contains("Check Clients FULL finish!", LogText())
-    Assert.Equal({"1 local 1 2024-01-01 10:00:00 1", "2 web 2 2024-01-01 10:00:02 1", "3 local 3 2024-01-01 10:00:00 0",
+    Assert.Equal({"1 local 1 2024-01-01 10:00:00 1", "2 local 2 2024-01-01 10:00:00 1", "3 local 3 2024-01-01 10:00:00 0",
                   "4 local 4 2024-01-01 10:00:00 1", "5 local 5 2024-01-01 10:00:00 0", "6 web 6 2024-01-01 10:00:00 1"}, Clients(LocalBase))
     Assert.NotNull(LocalParam("LastCheckClients_FULL"))
   End Sub

@@ -80,10 +80,15 @@ Public Class ExportImportTests
     Local("UPDATE GlobalSettings SET Value = '1' WHERE Name = 'CurrentBranchID'")
     Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID) VALUES (2, 6, 2)")
     Web("INSERT INTO Clients (ID, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street, IndexCode, Fax, Email, ClientNum) VALUES (11, 'Newer', 1, '', '', '', '', '', '', '', '', 11)")
+    ' An OrderDatas row (TableID 3, which no case takes) after an order's deletes nothing.
+    Local("INSERT INTO Orders (ID, Sent, BranchID) VALUES (12, NOW(), 1), (13, NOW(), 1)")
+    Web("INSERT INTO LogUpdate (TableID, KeyValue, OperationID, UpdateDate) VALUES (4, 12, 2, NOW() + INTERVAL 1 SECOND), (3, 13, 2, NOW() + INTERVAL 2 SECOND)")
     dm = InitializedImporter()
     dm.StartImport()
     dm.Dispose()
-    For Each table In {"Orders", "OrderDatas", "CallDeliveries", "WayBills"}
+    Assert.Equal("", dm.ErrorText)
+    Assert.Equal(13, Scalar(LocalBase, "SELECT GROUP_CONCAT(ID) FROM Orders"))
+    For Each table In {"OrderDatas", "CallDeliveries", "WayBills"}
       Assert.Equal(0L, Scalar(LocalBase, "SELECT COUNT(*) FROM " & table))
     Next
     Assert.Equal("6,7,8", Scalar(LocalBase, "SELECT GROUP_CONCAT(ID ORDER BY ID) FROM Clients"))

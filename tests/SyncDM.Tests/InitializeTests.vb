@@ -20,7 +20,7 @@ Public Class InitializeTests
   End Sub
 
   <Fact>
-  Public Sub AWrongWebPasswordFailsInitializeAndAStepWithoutItThrows()
+  Public Sub AConnectionThatFailsFailsInitializeAndAStepWithoutItThrows()
     ResetDatabases()
     UseSettings("MyPassword=wrong")
     Dim dm As New DatabaseImporter
@@ -30,6 +30,15 @@ Public Class InitializeTests
     Assert.Contains("conMySQL.Open()", dm.ErrorText)
     Assert.Equal("Initialization failed!", Assert.Throws(Of Exception)(Sub() dm.StartExport()).Message)
     Assert.Equal("Initialization failed!", Assert.Throws(Of Exception)(Sub() dm.StartTransfer()).Message)
+
+    ' A local connection string that does not parse fails it the same way.
+    UseSettings()
+    dm = New DatabaseImporter
+    dm.remoteConnectionString = SyncDM.MySQL_ConnectionString
+    dm.localConnectionString = "not a connection string"
+    Assert.False(dm.Initialize())
+    Assert.Contains("conCopyM_Exec.Open()", dm.ErrorText)
+    dm.Dispose()
   End Sub
 
 End Class

@@ -96,6 +96,9 @@ Public Class TransferTests
     Assert.Equal({7301}, Query(WebBase, "SELECT UniqueID FROM WayBills").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
     Assert.Equal({"8301 1 8300 7301 local street"}, Query(WebBase, "SELECT CONCAT_WS(' ', UniqueID, ToBranch, SrcUniqueID, WayBillID, Address) FROM CallDeliveries").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     Assert.Equal(nn.ToString, LocalParam("LastTransferClosedID"))
+    ' A pass that finds nothing new keeps the mark.
+    dm.ClosedTransfer()
+    Assert.Equal(nn.ToString, LocalParam("LastTransferClosedID"))
     dm.Dispose()
   End Sub
 

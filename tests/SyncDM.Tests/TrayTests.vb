@@ -54,6 +54,10 @@ Public Class TrayTests
       Assert.DoesNotContain("oldest log", LogText())
       Assert.Contains("past the limit", LogText())
       Assert.DoesNotContain("past the limit", File.ReadAllText(five))
+      ' An index too large for a byte falls back to file 1 as well.
+      SyncDM.CommonNET.SetParamINI("SyncDM_LogNum", "300")
+      SyncDM.PCH("index out of range")
+      Assert.Contains("index out of range", LogText())
     Finally
       File.Delete(five)
     End Try
@@ -76,7 +80,12 @@ Public Class TrayTests
       Assert.False(form.PauseToolStripMenuItem.Checked)
       Assert.True(form.TimerSynchro.Enabled)
 
+      ' Check new version while paused leaves the pause, and the timer off.
       form.PauseToolStripMenuItem.PerformClick()
+      form.CheckNewVersionToolStripMenuItem.PerformClick()
+      Assert.True(form.PauseToolStripMenuItem.Checked)
+      Assert.False(form.TimerSynchro.Enabled)
+
       form.SynchroNowToolStripMenuItem.PerformClick()
       Assert.False(SyncDM.PauseWork)
       Assert.False(form.PauseToolStripMenuItem.Checked)

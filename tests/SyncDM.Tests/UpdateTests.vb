@@ -65,20 +65,24 @@ Public Class UpdateTests
   <Fact>
   Public Sub CheckNewVersionFromTheMenuReportsTheVersionAndFetchesANewerSyncDM()
     ResetDatabases(Branch:=2)
-    WriteSettings()
-    LayOut({"SyncDM_1000000001.exe"}, {})
+    ' The program's folder has no LoaderDM.exe; the server lists an older LoaderDM before a newer one.
+    WriteSettings("VersionLoaderDM=1000000000")
+    LayOut({"SyncDM_1000000001.exe", "LoaderDM_999999999.exe", "LoaderDM_1000000002.exe"}, {})
     Dim hadTemp As Boolean = Directory.Exists(AppFolder & "Temp")
     Dim form As SyncDM.frmMain = StartMainForm()
     Try
       form.CheckNewVersionToolStripMenuItem.PerformClick()
       Assert.Equal("1000000000", Scalar(WebBase, "SELECT ParamValue FROM Param WHERE ParamName = 'SyncVersion002'"))
       Assert.Equal("content of SyncDM_1000000001.exe", File.ReadAllText(AppFolder & "SyncDM_new.exe"))
+      Assert.Equal("content of LoaderDM_1000000002.exe", File.ReadAllText(AppFolder & "LoaderDM.exe"))
       Assert.Matches("(?s)Check new version for SyncDM\.exe\s.*New version SyncDM download complete!.*Check new version for LoaderDM\.exe.*Check new version other files", LogText())
       Assert.DoesNotContain("rror", LogText())
       Assert.False(SyncDM.IsError)
     Finally
       form.Dispose()
-      File.Delete(AppFolder & "SyncDM_new.exe")
+      For Each f In {"SyncDM_new.exe", "LoaderDM.exe", "LoaderDM_new.exe"}
+        File.Delete(AppFolder & f)
+      Next
       If Not hadTemp Then Directory.Delete(AppFolder & "Temp")
     End Try
   End Sub
