@@ -233,7 +233,7 @@ Partial Public Class DatabaseImporter
         Me.conMySQL = Nothing
 
         If Not IsNothing(objFTP) Then
-            If objFTP.flag_bool Then
+            If objFTP.IsLoggedIn Then
                 objFTP.CloseConnection()
             End If
             System.Windows.Forms.Application.DoEvents()

@@ -17,7 +17,7 @@ Namespace FtpFileManager
     Public RemotePath As String = ""
     Public RemotePort As Integer = 21
     Public FilesFTP() As String = New String() {}
-    Public flag_bool As Boolean   ' a connection is open and logged in
+    Public IsLoggedIn As Boolean
 
     Private clientSocket As TcpClient
     Private controlStream As NetworkStream
@@ -56,7 +56,7 @@ Namespace FtpFileManager
       End If
 
       SendCommand("TYPE I")
-      flag_bool = True
+      IsLoggedIn = True
       Return True
     End Function
 
@@ -114,7 +114,7 @@ Namespace FtpFileManager
     ''' Says goodbye to the server and closes the connection.
     ''' </summary>
     Public Sub CloseConnection()
-      If flag_bool Then
+      If IsLoggedIn Then
         Try
           SendCommand("QUIT")
         Catch ex As Exception
@@ -127,7 +127,7 @@ Namespace FtpFileManager
     ''' Releases the socket if one is left, without a word to the server.
     ''' </summary>
     Public Sub CheckCloseConnection()
-      flag_bool = False
+      IsLoggedIn = False
       If clientSocket IsNot Nothing Then clientSocket.Close()
       clientSocket = Nothing
       controlStream = Nothing
@@ -135,7 +135,7 @@ Namespace FtpFileManager
     End Sub
 
     Private Sub CheckLogin()
-      If Not flag_bool AndAlso Not Login() Then
+      If Not IsLoggedIn AndAlso Not Login() Then
         Throw New IOException("FTP login to " & RemoteHostFTPServer & " failed: " & replyText)
       End If
     End Sub
