@@ -14,7 +14,7 @@ Partial Public Class DatabaseImporter
     ''' </summary>
     Public Sub ClosedTransfer()
 
-        Dim CallDeliveriesID As Integer
+        Dim LogUpdateNN As Integer
         Dim LogUpdateModifDate As DateTime
         Dim WayBillID As Integer
 
@@ -90,7 +90,7 @@ Partial Public Class DatabaseImporter
         Dim CommandDR As SqlCommand
         Dim DataReaderDR As SqlDataReader
         Dim iUpdateLog As Long
-        Dim TableID As Integer
+        Dim CallDeliveryID As Integer
 
         ' This needs a second connection because an open SqlDataReader keeps its connection busy.
         ' Without it, SQLCommand1 could not run its commands on the same connection while the rows
@@ -154,7 +154,7 @@ Partial Public Class DatabaseImporter
             End Try
 
             iUpdateLog = 0
-            CallDeliveriesID = LastTransferClosedID
+            LogUpdateNN = LastTransferClosedID
 
             Do While DataReaderDR.Read
 
@@ -179,12 +179,10 @@ Partial Public Class DatabaseImporter
 
                 End If
 
-                ' Column 0 is LogUpdate.NN, so CallDeliveriesID holds the log number. It is both
-                ' the batch parameter and the saved progress value.
-                CallDeliveriesID = DataReaderDR.GetValue(0)
-                ' Column 2 is KeyValue, which is CallDeliveries.ID through the join, so TableID is
-                ' used below to look up the order.
-                TableID = DataReaderDR.GetValue(2)
+                ' LogUpdateNN is both the batch parameter and the saved progress value.
+                LogUpdateNN = DataReaderDR.GetValue(0)
+                ' Column 2 is KeyValue, which is CallDeliveries.ID through the join.
+                CallDeliveryID = DataReaderDR.GetValue(2)
                 LogUpdateModifDate = DataReaderDR.GetValue(4)
 
                 '*************************************Начало константной части "Процедура переноса транзакций"
@@ -214,7 +212,7 @@ Partial Public Class DatabaseImporter
                     " @SrcUniqueID = SrcUniqueID," &
                     " @WayBillID = WayBillID " & vbCrLf &
                     "FROM CallDeliveries INNER JOIN LogUpdate ON CallDeliveries.ID = LogUpdate.KeyValue LEFT JOIN #CDEX ON CallDeliveries.UniqueID = #CDEX.UniqueID " & vbCrLf &
-                    "WHERE LogUpdate.NN = " & CallDeliveriesID & vbCrLf &
+                    "WHERE LogUpdate.NN = " & LogUpdateNN & vbCrLf &
                     " IF @ModifDateLU > @ModifDateCDEX " & vbCrLf &
                     "BEGIN " &
                     "IF @ModifDateCDEX = '20000101' " & vbCrLf &
@@ -300,7 +298,7 @@ Partial Public Class DatabaseImporter
                     "ELSE CAST(CallDeliveries.SrcUniqueID as nvarchar(50)) " &
                     "END + " &
                     "' as SrcUniqueID '" &
-                    " FROM CallDeliveries INNER JOIN LogUpdate ON CallDeliveries.ID = LogUpdate.KeyValue LEFT JOIN WayBills ON CallDeliveries.WayBillID = WayBills.ID WHERE ISNULL(CallDeliveries.WayBillID, 0) > 0 AND LogUpdate.NN = " & CallDeliveriesID & vbTab & "SELECT ISNULL(@com1 + ' SELECT * FROM (SELECT ' + @com + ') as T WHERE  T.ModifDate > (SELECT IFNULL(MAX(ModifDate), ''2000-01-01'') FROM CallDeliveries WHERE UniqueID = ' + CONVERT(nvarchar(12), @UniqueID) + ' )', '*') " & vbCrLf &
+                    " FROM CallDeliveries INNER JOIN LogUpdate ON CallDeliveries.ID = LogUpdate.KeyValue LEFT JOIN WayBills ON CallDeliveries.WayBillID = WayBills.ID WHERE ISNULL(CallDeliveries.WayBillID, 0) > 0 AND LogUpdate.NN = " & LogUpdateNN & vbTab & "SELECT ISNULL(@com1 + ' SELECT * FROM (SELECT ' + @com + ') as T WHERE  T.ModifDate > (SELECT IFNULL(MAX(ModifDate), ''2000-01-01'') FROM CallDeliveries WHERE UniqueID = ' + CONVERT(nvarchar(12), @UniqueID) + ' )', '*') " & vbCrLf &
                     "END " & vbCrLf &
                     "ELSE " & vbCrLf &
                     "SELECT  @com1 + " &
@@ -345,7 +343,7 @@ Partial Public Class DatabaseImporter
 
                 'Проверяем накладную на связанные с ней сообщения
                 Try
-                    SQLCommand1.CommandText = "SELECT WayBillID FROM CallDeliveries WHERE ID = " & TableID
+                    SQLCommand1.CommandText = "SELECT WayBillID FROM CallDeliveries WHERE ID = " & CallDeliveryID
                     Number = SQLCommand1.ExecuteScalar()
                     ' IsNumeric rejects DBNull and Nothing, which come back when the order has no
                     ' WayBillID or no row matches.
@@ -374,9 +372,9 @@ Partial Public Class DatabaseImporter
                             MySQLCommand1.CommandTimeout = 900
                             MySQLCommand1.ExecuteScalar()
                         End If
-                        PCH("CallDeliveries: " & TableID, True, False)
+                        PCH("CallDeliveries: " & CallDeliveryID, True, False)
                     Else
-                        PCH("CallDeliveries: " & TableID & " - skip!", True, False)
+                        PCH("CallDeliveries: " & CallDeliveryID & " - skip!", True, False)
                     End If
                 Catch ex As Exception
                     _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
@@ -402,7 +400,7 @@ Partial Public Class DatabaseImporter
                     ' read again after an interruption. For example, after 25 records the value
                     ' stored is the NN of the 20th, and records 21 to 25 repeat on the next run.
                     If iUpdateLog Mod 10 = 0 Then
-                        SetParamSQL("LastTransferClosedID", CStr(CallDeliveriesID), "   ")
+                        SetParamSQL("LastTransferClosedID", CStr(LogUpdateNN), "   ")
                     End If
                     ' Pending window messages run between records. _terminate is checked only at
                     ' the top of each iteration.
@@ -415,11 +413,11 @@ Partial Public Class DatabaseImporter
             DataReaderDR = Nothing
             ConnectionDR.Close()
 
-            ' This stores the last NN read. If the reader returned no rows, CallDeliveriesID still
+            ' This stores the last NN read. If the reader returned no rows, LogUpdateNN still
             ' holds the resume point it started from, so that is stored again.
-            SetParamSQL("LastTransferClosedID", CStr(CallDeliveriesID), "   ")
+            SetParamSQL("LastTransferClosedID", CStr(LogUpdateNN), "   ")
 
-            PCH("LastTransferClosedID " + CStr(CallDeliveriesID), True, False)
+            PCH("LastTransferClosedID " + CStr(LogUpdateNN), True, False)
 
             Application.DoEvents()
             ShowLog()
