@@ -341,7 +341,7 @@ Module ModuleMain
     ''' </summary>
     Public Sub PCH_Save(TextMes As String)  'сохраняем в файле контроля
         Dim FileName As String
-        Dim FI As StreamWriter
+        Dim Writer As StreamWriter
         Dim ReadLog As String
         Dim maxLogNum As Integer = 5
         Dim maxLogFileSize As Integer = 2000000
@@ -369,11 +369,11 @@ Module ModuleMain
                 End If
             End If
 
-            FI = File.AppendText(FileName)
-            FI.WriteLine(TextMes)
-            FI.Close()
+            Writer = File.AppendText(FileName)
+            Writer.WriteLine(TextMes)
+            Writer.Close()
         Catch ex As Exception
-            If FI IsNot Nothing Then FI.Close()
+            If Writer IsNot Nothing Then Writer.Close()
             ' Shown in the log window only: PCH would call this sub again and fail the same way.
             TextMessage = TextMessage & ex.Message & vbNewLine
         End Try
@@ -546,12 +546,12 @@ Module ModuleMain
         If PathProgram.Length = 0 Then Exit Sub
         If System.IO.File.Exists(PathProgram) Then
             NameProgramm = CommonNET.GetFileNameOnly(PathProgram)
-            Dim dblTime As Integer = 5, i1 As Integer, count1 As Integer
+            Dim WaitSeconds As Integer = 5, i1 As Integer, count1 As Integer
             Try
 
-                For i1 = 0 To dblTime
+                For i1 = 0 To WaitSeconds
                     Console.WriteLine("Start " & NameProgramm)
-                    Console.WriteLine("Wait! " & dblTime & " sec.")
+                    Console.WriteLine("Wait! " & WaitSeconds & " sec.")
                     Thread.Sleep(1000)
                     Console.Clear()
                 Next
@@ -560,10 +560,10 @@ Module ModuleMain
                 If IsCheckLoadProgramm Then
                     Do While CheckLoadProgramm(NameProgramm)
                         Console.WriteLine("The " & NameProgramm & " is loaded!")
-                        dblTime = IIf(dblTime < 5, 5, dblTime)
-                        For i1 = 0 To dblTime
+                        WaitSeconds = IIf(WaitSeconds < 5, 5, WaitSeconds)
+                        For i1 = 0 To WaitSeconds
                             Console.WriteLine("Start " & NameProgramm)
-                            Console.WriteLine("Wait! " & dblTime & " sec.")
+                            Console.WriteLine("Wait! " & WaitSeconds & " sec.")
                             Thread.Sleep(1000)
                             Console.Clear()
                         Next

@@ -8,7 +8,7 @@ Namespace DataImport
 Partial Public Class DatabaseImporter
 
     Sub CheckClients()
-        Dim conMySQL As New MySqlCommand
+        Dim cmdMySQL As New MySqlCommand
         Dim conMySQLMain As New MySqlConnection
         Dim drMySQL As MySqlDataReader
         Dim cmdCopyM As New SqlCommand ' MSSQL command
@@ -128,8 +128,8 @@ Partial Public Class DatabaseImporter
                 rowN = 0
                 conMySQLMain.ConnectionString = _remoteConnectionString
                 conMySQLMain.Open()
-                conMySQL.CommandTimeout = 900
-                conMySQL.Connection = conMySQLMain
+                cmdMySQL.CommandTimeout = 900
+                cmdMySQL.Connection = conMySQLMain
 
                 cmdCopyM.Connection = conCopyM_Exec
                 cmdCopyM.CommandType = CommandType.Text
@@ -202,8 +202,8 @@ Partial Public Class DatabaseImporter
                         SQLText = Replace(SQLText, "\", "\\")
                     End If
 
-                    conMySQL.CommandText = SQLText
-                    conMySQL.ExecuteNonQuery()
+                    cmdMySQL.CommandText = SQLText
+                    cmdMySQL.ExecuteNonQuery()
 
                     rowN += 1
                     Application.DoEvents()
@@ -247,10 +247,10 @@ Partial Public Class DatabaseImporter
         Try
             conMySQLMain.ConnectionString = _remoteConnectionString
             conMySQLMain.Open()
-            conMySQL.Connection = conMySQLMain
+            cmdMySQL.Connection = conMySQLMain
             ' Start lines for checking external server
-            conMySQL.CommandText = "SELECT now()"
-            sysDate = conMySQL.ExecuteScalar()
+            cmdMySQL.CommandText = "SELECT now()"
+            sysDate = cmdMySQL.ExecuteScalar()
             ' end
 
 
@@ -276,15 +276,15 @@ Partial Public Class DatabaseImporter
             vCount = dsDM.Clients.Rows.Count - 1
             cmdCopyM.Connection = conCopyM_Exec
             cmdCopyM.CommandType = CommandType.Text
-            conMySQL.CommandTimeout = 900
-            conMySQL.Connection = conMySQLMain
+            cmdMySQL.CommandTimeout = 900
+            cmdMySQL.Connection = conMySQLMain
             sdate = Left(LastCheckClients, 4) + "-" + Mid(LastCheckClients, 5, 2) + "-" + Mid(LastCheckClients, 7)
-            conMySQL.CommandText = _
+            cmdMySQL.CommandText = _
                  "SELECT ID, ClientName, ClientTypeID, ContactPerson, Mobile, Telephone, City, Street," & _
                  " IndexCode, Fax, Email, " & _
                  "Locked, IFNULL(Comments, 'NULL') , ModifDate, ClientNum, IsVisible, NeedSigning " & _
                  "FROM Clients WHERE UpdateDate >= '" & sdate & "' "
-            drMySQL = conMySQL.ExecuteReader()
+            drMySQL = cmdMySQL.ExecuteReader()
             While drMySQL.Read()
                 Dim iCount = drMySQL.FieldCount
                 ReDim newValues(iCount)

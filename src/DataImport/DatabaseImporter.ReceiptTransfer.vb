@@ -5,7 +5,7 @@ Partial Public Class DatabaseImporter
 
     Sub ReceiptTransfer(OrderID As Integer)
 
-        Dim conMySQL As New MySql.Data.MySqlClient.MySqlConnection
+        Dim conMySqlDet As New MySql.Data.MySqlClient.MySqlConnection
         Dim cmdMySQL As New MySql.Data.MySqlClient.MySqlCommand
         Dim rdMySQL As MySql.Data.MySqlClient.MySqlDataReader
         Dim Row, FieldCount As Integer
@@ -46,9 +46,9 @@ Partial Public Class DatabaseImporter
 
         'Документы
         Try
-            conMySQL.ConnectionString = MySQL_ConnectionString
-            conMySQL.Open()
-            cmdMySQL.Connection = conMySQL
+            conMySqlDet.ConnectionString = MySQL_ConnectionString
+            conMySqlDet.Open()
+            cmdMySQL.Connection = conMySqlDet
             cmdMySQL.CommandType = CommandType.Text
 
 
@@ -77,7 +77,7 @@ Partial Public Class DatabaseImporter
 
         ' _Error is cleared first so that only a failure inside ConnectMySQL ends the transfer
         ' here.
-        If conMySQL Is Nothing OrElse conMySQL.State <> ConnectionState.Open Then
+        If conMySqlDet Is Nothing OrElse conMySqlDet.State <> ConnectionState.Open Then
             _Error = False
             ConnectMySQL()
             If _Error Then
@@ -114,7 +114,7 @@ Partial Public Class DatabaseImporter
             _ErrorText = _ErrorText & ex.StackTrace & vbNewLine
             _ErrorText = _ErrorText & ex.Source
 
-            conMySQL.Close()
+            conMySqlDet.Close()
 
             conCopyM_Exec.Close()
 
@@ -128,7 +128,7 @@ Partial Public Class DatabaseImporter
             _ErrorText = _ErrorText & ex.StackTrace & vbNewLine
             _ErrorText = _ErrorText & ex.Source
 
-            conMySQL.Close()
+            conMySqlDet.Close()
 
             conCopyM_Exec.Close()
 
@@ -146,7 +146,7 @@ Partial Public Class DatabaseImporter
                 rdMySQL.Close()
                 rdMySQL = Nothing
 
-                conMySQL.Close()
+                conMySqlDet.Close()
 
                 conCopyM_Exec.Close()
 
@@ -219,7 +219,7 @@ Partial Public Class DatabaseImporter
 
                 rdMySQL.Close()
 
-                conMySQL.Close()
+                conMySqlDet.Close()
 
                 conCopyM_Exec.Close()
 
@@ -237,7 +237,7 @@ Partial Public Class DatabaseImporter
 
                 rdMySQL.Close()
 
-                conMySQL.Close()
+                conMySqlDet.Close()
 
                 conCopyM_Exec.Close()
 
@@ -290,7 +290,7 @@ Partial Public Class DatabaseImporter
 
             rdMySQL.Close()
 
-            conMySQL.Close()
+            conMySqlDet.Close()
 
             conCopyM_Exec.Close()
 
@@ -307,7 +307,7 @@ Partial Public Class DatabaseImporter
 
             rdMySQL.Close()
 
-            conMySQL.Close()
+            conMySqlDet.Close()
 
             conCopyM_Exec.Close()
 
@@ -326,7 +326,7 @@ Partial Public Class DatabaseImporter
                 rdMySQL.Close()
                 rdMySQL = Nothing
 
-                conMySQL.Close()
+                conMySqlDet.Close()
 
                 conCopyM_Exec.Close()
 
@@ -385,7 +385,7 @@ Partial Public Class DatabaseImporter
 
                 rdMySQL.Close()
 
-                conMySQL.Close()
+                conMySqlDet.Close()
 
                 conCopyM_Exec.Close()
 
@@ -402,7 +402,7 @@ Partial Public Class DatabaseImporter
 
                 rdMySQL.Close()
 
-                conMySQL.Close()
+                conMySqlDet.Close()
 
                 conCopyM_Exec.Close()
 
@@ -428,8 +428,8 @@ Partial Public Class DatabaseImporter
 
         System.Windows.Forms.Application.DoEvents()
         ' A new MySQL connection and command are created on each call, so both are released here.
-        conMySQL.Close()
-        conMySQL = Nothing
+        conMySqlDet.Close()
+        conMySqlDet = Nothing
         cmdMySQL.Dispose()
         rdMySQL = Nothing
 

@@ -29,7 +29,7 @@ Namespace DataImport
             Dim Com As String = ""
 
             Dim transfDate As DateTime
-            Dim MaxOrderID As Integer
+            Dim OrderID As Integer
             Dim WayBillID As Integer
             Dim MyDataReader As MySqlDataReader
             Dim MSSQLDataReader As SqlDataReader
@@ -393,7 +393,7 @@ Namespace DataImport
                     End If
 
                     Dim LogNN As Integer = MSSQLDataReader.GetValue(0)
-                    Dim UserID As Integer = MSSQLDataReader.GetValue(1)
+                    Dim TableID As Integer = MSSQLDataReader.GetValue(1)
                     Dim RecordID As Integer = MSSQLDataReader.GetValue(2)
                     Dim OperationID As Byte = MSSQLDataReader.GetValue(3)
                     Dim ModifDate As Date = MSSQLDataReader.GetValue(4)
@@ -520,9 +520,9 @@ Namespace DataImport
                         SQLCommand1.CommandText = "SELECT OrderID FROM CallDeliveries WHERE ID = " & RecordID
                         value = SQLCommand1.ExecuteScalar()
                         If IsNumeric(value) Then
-                            MaxOrderID = CInt(value)
+                            OrderID = CInt(value)
                         Else
-                            MaxOrderID = 0
+                            OrderID = 0
                         End If
                     Catch ex As SqlException
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
@@ -540,8 +540,8 @@ Namespace DataImport
 
                     Try
                         If Com.Length > 0 Then
-                            If MaxOrderID > 0 Then
-                                SendTransfer(MaxOrderID, ModifDate)
+                            If OrderID > 0 Then
+                                SendTransfer(OrderID, ModifDate)
                             End If
                             MySQLCommand1.CommandText = Com
                             If Not _Error Then

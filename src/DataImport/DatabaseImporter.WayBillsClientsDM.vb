@@ -9,8 +9,8 @@ Partial Public Class DatabaseImporter
     ''' 1 are ignored.
     ''' </summary>
     Private Sub AddLostOrder(ByVal OrderID As Integer)
-        Dim SQLCmd As New MySqlCommand
-        Dim SQLConn As New MySqlConnection
+        Dim MySQLCmd As New MySqlCommand
+        Dim MySQLConn As New MySqlConnection
         Dim MyReader As MySql.Data.MySqlClient.MySqlDataReader
         Dim oRes() As Object, Query As String
         Dim ColumnCount As Integer
@@ -38,18 +38,18 @@ Partial Public Class DatabaseImporter
                 Exit Sub
             End If
 
-            SQLConn.ConnectionString = _remoteConnectionString
-            SQLConn.Open()
-            SQLCmd.Connection = SQLConn
-            SQLCmd.CommandType = CommandType.Text
-            SQLCmd.CommandTimeout = 900
+            MySQLConn.ConnectionString = _remoteConnectionString
+            MySQLConn.Open()
+            MySQLCmd.Connection = MySQLConn
+            MySQLCmd.CommandType = CommandType.Text
+            MySQLCmd.CommandTimeout = 900
             ' Null client ids arrive as the text 'NULL' and are turned back into DBNull by
             ' ToSqlIdValue. The parameter code below reads columns by index, so the column order
             ' must stay as it is; index 10 is IsResent.
             Query = "SELECT ID, CAST(IFNULL(CustomerID, 'NULL') AS char(20)), CAST(IFNULL(ArchitectID, 'NULL') AS char(20)), Sent, ProjectID, IsBindedToCustomer," & _
                 "IFNULL(AlternateID, 'NULL'), IsPrinted, BranchID, ModifDate, IsResent FROM Orders WHERE ID = " & OrderID
-            SQLCmd.CommandText = Query
-            MyReader = SQLCmd.ExecuteReader
+            MySQLCmd.CommandText = Query
+            MyReader = MySQLCmd.ExecuteReader
             ColumnCount = MyReader.FieldCount()
             ReDim oRes(ColumnCount)
             Do While MyReader.Read = True
@@ -128,8 +128,8 @@ Partial Public Class DatabaseImporter
             conCopyM_Exec.Close()
             Call PCH(_ErrorText, True, False)
         Finally
-            If SQLConn IsNot Nothing AndAlso SQLConn.State = ConnectionState.Open Then
-                SQLConn.Close()
+            If MySQLConn IsNot Nothing AndAlso MySQLConn.State = ConnectionState.Open Then
+                MySQLConn.Close()
             End If
         End Try
 
@@ -159,8 +159,8 @@ Partial Public Class DatabaseImporter
     ''' Pushes the local waybill with this ID to MySQL when it is newer than the remote copy.
     ''' </summary>
     Private Sub SendWayBills(ByVal ID As Integer)
-        Dim SQCmd As New MySqlCommand
-        Dim SQLConn As New MySqlConnection
+        Dim MySQLCmd As New MySqlCommand
+        Dim MySQLConn As New MySqlConnection
         Dim SQLCmd1 As New SqlCommand
         Dim str1 As Object
         Dim CommandText As String
@@ -213,14 +213,14 @@ Partial Public Class DatabaseImporter
                 ' the SQL Server side only doubled quotes. Doubling backslashes here keeps them
                 ' literal.
                 CommandText = Replace(CommandText, "\", "\\")
-                SQLConn.ConnectionString = _remoteConnectionString
+                MySQLConn.ConnectionString = _remoteConnectionString
 
-                SQLConn.Open()
-                SQCmd.Connection = SQLConn
-                SQCmd.CommandType = CommandType.Text
-                SQCmd.CommandTimeout = 900
-                SQCmd.CommandText = CommandText
-                SQCmd.ExecuteNonQuery()
+                MySQLConn.Open()
+                MySQLCmd.Connection = MySQLConn
+                MySQLCmd.CommandType = CommandType.Text
+                MySQLCmd.CommandTimeout = 900
+                MySQLCmd.CommandText = CommandText
+                MySQLCmd.ExecuteNonQuery()
             End If
             _Error = False
         Catch SqlexError As SqlException
@@ -246,8 +246,8 @@ Partial Public Class DatabaseImporter
             conCopyM_Exec.Close()
             Call PCH(_ErrorText, True, False)
         Finally
-            If SQLConn IsNot Nothing AndAlso SQLConn.State = ConnectionState.Open Then
-                SQLConn.Close()
+            If MySQLConn IsNot Nothing AndAlso MySQLConn.State = ConnectionState.Open Then
+                MySQLConn.Close()
             End If
 
         End Try
@@ -257,8 +257,8 @@ Partial Public Class DatabaseImporter
     ''' Records the client of each order changed on MySQL since the last check into ClientsDM.
     ''' </summary>
     Public Sub ReceiptClientsDM()
-        Dim SQLCmd As New MySqlCommand
-        Dim SQLConn As New MySqlConnection
+        Dim MySQLCmd As New MySqlCommand
+        Dim MySQLConn As New MySqlConnection
         Dim MyReader As MySqlDataReader
         Dim SqlCmdWrite As New SqlCommand
         Dim ID, ClientNum As Integer
@@ -296,21 +296,21 @@ Partial Public Class DatabaseImporter
             SqlCmdWrite.Connection = conCopyM_Exec
             SqlCmdWrite.CommandType = CommandType.Text
 
-            SQLConn.ConnectionString = MySQL_ConnectionString
-            SQLConn.Open()
-            SQLCmd.CommandTimeout = 900
-            SQLCmd.Connection = SQLConn
+            MySQLConn.ConnectionString = MySQL_ConnectionString
+            MySQLConn.Open()
+            MySQLCmd.CommandTimeout = 900
+            MySQLCmd.Connection = MySQLConn
 
             ' The ordering by UpdateDate lets the checkpoint advance in step with the rows. The
             ' inner join skips orders whose customer has no Clients row.
-            SQLCmd.CommandText = "SELECT Orders.ID , ClientNum, Orders.UpdateDate" & _
+            MySQLCmd.CommandText = "SELECT Orders.ID , ClientNum, Orders.UpdateDate" & _
                                  " FROM Orders INNER JOIN Clients ON Clients.ID = Orders.CustomerID" & _
                                  " WHERE Orders.UpdateDate > @LastCheck" & _
                                  " ORDER BY Orders.UpdateDate "
             ' This turns the stored "yyyyMMdd HH:mm:ss" into "yyyy-MM-dd HH:mm:ss" for MySQL. Mid
             ' from position 7 takes the day and the time.
-            SQLCmd.Parameters.AddWithValue("@LastCheck", Left(LastCheck, 4) & "-" & Mid(LastCheck, 5, 2) & "-" & Mid(LastCheck, 7))
-            MyReader = SQLCmd.ExecuteReader
+            MySQLCmd.Parameters.AddWithValue("@LastCheck", Left(LastCheck, 4) & "-" & Mid(LastCheck, 5, 2) & "-" & Mid(LastCheck, 7))
+            MyReader = MySQLCmd.ExecuteReader
             Do While MyReader.Read = True
                 ID = MyReader.GetValue(0)
                 ClientNum = MyReader.GetValue(1)
@@ -363,8 +363,8 @@ Partial Public Class DatabaseImporter
             conCopyM_Exec.Close()
             Exit Sub
         Finally
-            SQLConn.Close()
-            SQLConn.Dispose()
+            MySQLConn.Close()
+            MySQLConn.Dispose()
         End Try
         ' DoEvents keeps the form responsive while the log is shown.
         Application.DoEvents()
