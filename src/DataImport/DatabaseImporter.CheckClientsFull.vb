@@ -55,7 +55,6 @@ Namespace DataImport
                 Dim CountRow2 As Integer = 0
                 Dim CountRecord As Integer = 2000
                 Dim ID As Integer = 0
-                Dim MaxClientsID As Object
                 Do
                     ' Keyset paging by ID, 2000 rows per query, stopping at the first short batch.
                     ' For example, 4500 web rows take batches of 2000, 2000 and 500. Exactly 4000
@@ -66,9 +65,7 @@ Namespace DataImport
                     If CountRow = CountRecord Then
                         ' Fill appends to DsDM.Clients, so Max(ID) over the whole table is the
                         ' last ID of the batch just read, and the next page starts after it.
-                        MaxClientsID = DsDM.Clients.Compute("Max(ID)", "")
-                        ID = CInt(MaxClientsID)
-                        MaxClientsID = DsDM.Clients.Compute("Count(ID)", "")
+                        ID = CInt(DsDM.Clients.Compute("Max(ID)", ""))
                     End If
                 Loop While CountRow = CountRecord
                 PCH("Web Clients: " & CountRow2)

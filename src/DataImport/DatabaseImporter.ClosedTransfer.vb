@@ -42,7 +42,7 @@ Partial Public Class DatabaseImporter
         If ((conCopyM_Exec Is Nothing) OrElse conCopyM_Exec.State <> ConnectionState.Open) Then
             _Error = False
             ConnectMSSQL()
-            If _Error Then GoTo 1
+            If _Error Then Exit Sub
         End If
 
         Dim Number As Object
@@ -61,7 +61,7 @@ Partial Public Class DatabaseImporter
             ' truncated so each run starts with no orders marked as handled, and the primary key
             ' allows one row per UniqueID.
             SQLCommand1.CommandText = "IF object_id ('tempdb..#CDEX') is not null    TRUNCATE TABLE #CDEX ELSE    BEGIN CREATE TABLE [dbo].[#CDEX]( [UniqueID] [int] NOT NULL DEFAULT (0) PRIMARY KEY CLUSTERED, [ModifDate] [datetime] NULL)    END"
-            Number = SQLCommand1.ExecuteNonQuery()
+            SQLCommand1.ExecuteNonQuery()
         Catch ex As SqlException
             _ErrorText = _ErrorText + Format(Now(), "dd/MM/yy HH:mm:ss ")
             _ErrorText = _ErrorText + "MS SQL Error! Error N " + CStr(ex.Number) + ControlChars.CrLf + ex.Message + ControlChars.CrLf + ex.Procedure
@@ -83,7 +83,7 @@ Partial Public Class DatabaseImporter
         If ((conMySQL Is Nothing) OrElse conMySQL.State <> ConnectionState.Open) Then
             _Error = False
             ConnectMySQL()
-            If _Error Then GoTo 1
+            If _Error Then Exit Sub
         End If
 
         Dim ConnectionDR As SqlConnection = Nothing
@@ -132,7 +132,7 @@ Partial Public Class DatabaseImporter
             If ((conMySQL Is Nothing) OrElse conMySQL.State <> ConnectionState.Open) Then
                 _Error = False
                 ConnectMySQL()
-                If _Error Then GoTo 1
+                If _Error Then Exit Sub
             End If
 
             ' This selects log rows with OperationID 3 on TableID 1 for orders with ToBranch = 1
@@ -400,7 +400,7 @@ Partial Public Class DatabaseImporter
                     ' read again after an interruption. For example, after 25 records the value
                     ' stored is the NN of the 20th, and records 21 to 25 repeat on the next run.
                     If iUpdateLog Mod 10 = 0 Then
-                        SetParamSQL("LastTransferClosedID", CStr(LogUpdateNN), "   ")
+                        SetParamSQL("LastTransferClosedID", LogUpdateNN, "   ")
                     End If
                     ' Pending window messages run between records. _terminate is checked only at
                     ' the top of each iteration.
@@ -415,7 +415,7 @@ Partial Public Class DatabaseImporter
 
             ' This stores the last NN read. If the reader returned no rows, LogUpdateNN still
             ' holds the resume point it started from, so that is stored again.
-            SetParamSQL("LastTransferClosedID", CStr(LogUpdateNN), "   ")
+            SetParamSQL("LastTransferClosedID", LogUpdateNN, "   ")
 
             PCH("LastTransferClosedID " + CStr(LogUpdateNN), True, False)
 
@@ -425,8 +425,6 @@ Partial Public Class DatabaseImporter
             _Error = False
 
         End If
-
-1:
 
     End Sub
 

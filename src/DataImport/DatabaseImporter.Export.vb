@@ -44,7 +44,7 @@ Partial Public Class DatabaseImporter
         Catch ex1 As SqlException
             _Error = True
             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
-            _ErrorText &= "Error!" & vbNewLine & "conDM_DR.Open()" & vbNewLine & "Error N " & CStr(ex1.Number) & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
+            _ErrorText &= "Error!" & vbNewLine & "conDM_DR.Open()" & vbNewLine & "Error N " & ex1.Number & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
             Exit Sub
         Catch ex As Exception
             _Error = True
@@ -70,12 +70,12 @@ Partial Public Class DatabaseImporter
                 ' over from an earlier run on the same connection it is emptied rather than
                 ' created again.
                 SQLCommand1.CommandText = "IF object_id ('tempdb..#CDEX') is not null    TRUNCATE TABLE #CDEX ELSE    BEGIN CREATE TABLE [dbo].[#CDEX]( [UniqueID] [int] NOT NULL DEFAULT (0) PRIMARY KEY CLUSTERED, [ModifDate] [datetime] NULL)    END"
-                c = SQLCommand1.ExecuteNonQuery()
+                SQLCommand1.ExecuteNonQuery()
                 SQLCommand1.CommandText = "SELECT MAX(NN) FROM LogUpdate"
                 c = SQLCommand1.ExecuteScalar()
             Catch ex1 As SqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
-                _ErrorText &= "MS SQL Error! Error N " & CStr(ex1.Number) & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
+                _ErrorText &= "MS SQL Error! Error N " & ex1.Number & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
                 conCopyM_Exec.Close()
                 Exit Sub
             Catch ex As Exception
@@ -113,7 +113,7 @@ Partial Public Class DatabaseImporter
                     End If
                 Catch ex1 As SqlException
                     _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
-                    _ErrorText &= "MS SQL Error! Error N " & CStr(ex1.Number) & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
+                    _ErrorText &= "MS SQL Error! Error N " & ex1.Number & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
                     conCopyM_Exec.Close()
                     Exit Sub
                 Catch ex As Exception
@@ -165,7 +165,7 @@ Partial Public Class DatabaseImporter
                 Application.DoEvents()
             Catch ex1 As SqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
-                _ErrorText &= "MS SQL Error! Error N " & CStr(ex1.Number) & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
+                _ErrorText &= "MS SQL Error! Error N " & ex1.Number & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
                 conCopyM_Exec2.Close()
                 Exit Sub
             Catch ex As Exception
@@ -243,7 +243,7 @@ Partial Public Class DatabaseImporter
                 Select Case QueryMySQL.Trim.Length
                     Case 0
                         LastSendID = iLogUpdateNN
-                        SetParamSQL("LastSendID", CType(iLogUpdateNN, String), "   ")
+                        SetParamSQL("LastSendID", iLogUpdateNN, "   ")
                     Case 1
                     Case Else
                         MySQLCommand1.CommandText = QueryMySQL
@@ -260,12 +260,12 @@ Partial Public Class DatabaseImporter
 
                             ' 900 seconds, so a single statement may run up to 15 minutes.
                             MySQLCommand1.CommandTimeout = 900
-                            Dim e As Integer = CInt(MySQLCommand1.ExecuteNonQuery())
+                            MySQLCommand1.ExecuteNonQuery()
                             Application.DoEvents()
                             ' Progress is saved after each statement succeeds. If a statement
                             ' fails the run stops, and the next run resumes at the failed row.
                             LastSendID = iLogUpdateNN
-                            SetParamSQL("LastSendID", CType(iLogUpdateNN, String), "   ")
+                            SetParamSQL("LastSendID", iLogUpdateNN, "   ")
                         Catch ex1 As MySql.Data.MySqlClient.MySqlException
                             _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                             _ErrorText &= "MySQL Error!" & vbNewLine & ex1.Message & vbNewLine & ex1.StackTrace & vbNewLine & ex1.Source & vbNewLine & QueryMySQL
@@ -340,7 +340,7 @@ Partial Public Class DatabaseImporter
                 Application.DoEvents()
             Catch ex1 As SqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
-                _ErrorText &= "MS SQL Error! Error N " & CStr(ex1.Number) & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
+                _ErrorText &= "MS SQL Error! Error N " & ex1.Number & vbNewLine & ex1.Message & vbNewLine & ex1.Procedure
                 conCopyM_Exec.Close()
                 Exit Sub
             Catch ex As Exception
@@ -391,7 +391,7 @@ Partial Public Class DatabaseImporter
                 End If
 
                 MySQLCommand1.CommandTimeout = 900
-                Dim e As Integer = CInt(MySQLCommand1.ExecuteNonQuery())
+                MySQLCommand1.ExecuteNonQuery()
 
             Catch ex1 As MySql.Data.MySqlClient.MySqlException
                 _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")

@@ -46,7 +46,6 @@ Namespace DataImport
                 LastDate = DateAdd(DateInterval.Hour, -2, LastDate)
 
                 mySqlComm = New MySqlCommand
-                Dim CMComm As New SqlCommand
                 Dim CMAdapter As New SqlDataAdapter
                 Dim CMDataSet As New DataSet
 

@@ -41,7 +41,6 @@ Partial Public Class DatabaseImporter
             ' watermark, so rows updated during the run are read again next time rather than
             ' missed.
             Dim ReceiptTime As DateTime = DateAdd(DateInterval.Minute, -2, Now)
-            Dim NewMaxID As Long
 
 
             _localMaxID = 0
@@ -159,7 +158,7 @@ Partial Public Class DatabaseImporter
                         'SQL выполняем
                         SQLCommand1.CommandText = SQLText
                         PCH(SQLText, True, False)
-                        If SQLText <> "" Then NewMaxID = SQLCommand1.ExecuteScalar
+                        If SQLText <> "" Then SQLCommand1.ExecuteScalar()
                     Catch ex As SqlException
                         _ErrorText &= Format(Now, "dd/MM/yy HH:mm:ss ")
                         _ErrorText &= "MS SQL Error! Error N " & ex.Number & vbCrLf & _
@@ -326,7 +325,7 @@ Partial Public Class DatabaseImporter
                     SQLCommand1.CommandText = SQLText
 
                     Try
-                        NewMaxID = SQLCommand1.ExecuteScalar
+                        SQLCommand1.ExecuteScalar()
                     Catch ex As SqlException
                         ' Any client error ends the run before LastReceiptTime is saved. The next
                         ' run reads these clients again, and the upsert gives the same row on a

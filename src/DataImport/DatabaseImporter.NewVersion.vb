@@ -44,7 +44,6 @@ Namespace DataImport
                 Exit Sub
             End Try
             PCH("Center is " & IIf(IsCenter, "True", "False"), True, False)
-            Exit Sub
 
         End Sub
 
@@ -340,8 +339,6 @@ Namespace DataImport
                     If File.Exists(appDir & "\LoaderDM.exe") Then File.Move(appDir & "\LoaderDM.exe", appDir & "\LoaderDM_old.exe") 'Текущий обновляльщик переименуем в LoaderDM_old.exe
                     File.Move(appDir & "\LoaderDM_new.exe", appDir & "\LoaderDM.exe") 'Новый обновляльщик переименуем в текущий
                 End If
-
-                VersionLoaderDMStr = "LoaderDM_" & VersionLoaderDM & ".exe"
 
                 ReturnCode -= 10
             Catch ex As Exception

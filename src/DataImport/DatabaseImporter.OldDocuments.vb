@@ -176,7 +176,7 @@ Partial Public Class DatabaseImporter
             PCH(myerror.Message, True, False)
         End Try
 
-        ' Orders
+        ' OrderDatas
         AllDelete = 0
         ' Each section gets its own 60 s budget because StartTime is reset here.
         StartTime = Now()
@@ -284,7 +284,6 @@ Partial Public Class DatabaseImporter
     Public Sub DeleteOldInternetDoc()
         Dim sql As MySqlCommand
         Dim Param As Object
-        Dim rowDel As Integer
         Dim KeepMyDate As String
 
         ' ---------------  количество месяцев храненя ----------------------
@@ -311,7 +310,7 @@ Partial Public Class DatabaseImporter
             ' Web CallDeliveries are cut by their own CallTime, not through Orders, so this step
             ' does not depend on the Orders delete below.
             sql.CommandText = "DELETE FROM CallDeliveries WHERE CallTime < @KeepMyDate"
-            rowDel = sql.ExecuteScalar
+            sql.ExecuteScalar()
             PCH("Delete old CallDeliveries(WEB)", True, False)
         Catch myerror As MySqlException
             _Error = True
@@ -332,7 +331,7 @@ Partial Public Class DatabaseImporter
             sql.Connection = conMySQL
             sql.CommandType = CommandType.Text
             sql.CommandText = "DELETE FROM Orders WHERE Sent < @KeepMyDate"
-            rowDel = sql.ExecuteScalar
+            sql.ExecuteScalar()
             PCH("Delete old Orders(WEB) ", True, False)
         Catch myerror As MySqlException
             _Error = True
@@ -355,7 +354,7 @@ Partial Public Class DatabaseImporter
             ' Removes OrderDatas whose order no longer exists, so it must run after the Orders
             ' delete above.
             sql.CommandText = "DELETE FROM OrderDatas WHERE ID NOT IN (SELECT ID FROM Orders)"
-            rowDel = sql.ExecuteScalar
+            sql.ExecuteScalar()
             PCH("Delete old OrderDatas(WEB) ", True, False)
         Catch myerror As MySqlException
             _Error = True
@@ -376,7 +375,7 @@ Partial Public Class DatabaseImporter
             sql.Connection = conMySQL
             sql.CommandType = CommandType.Text
             sql.CommandText = "DELETE FROM WayBills WHERE CreateDate < @KeepMyDate"
-            rowDel = sql.ExecuteScalar()
+            sql.ExecuteScalar()
             PCH("Delete old WayBills(WEB) ", True, False)
         Catch myerror As MySqlException
             _Error = True
@@ -399,7 +398,7 @@ Partial Public Class DatabaseImporter
             ' Removes every waybill no call delivery points to, whatever its date. The IS NULL
             ' filter is required because NOT IN against a list holding a NULL matches no rows.
             sql.CommandText = "DELETE FROM WayBills WHERE UniqueID NOT IN (SELECT WayBillID FROM CallDeliveries WHERE NOT WayBillID IS NULL) "
-            rowDel = sql.ExecuteScalar()
+            sql.ExecuteScalar()
             PCH("Delete LOST WayBills(WEB) ", True, False)
         Catch myerror As MySqlException
             _Error = True

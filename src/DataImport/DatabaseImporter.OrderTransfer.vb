@@ -86,8 +86,6 @@ Partial Public Class DatabaseImporter
         myCommand.Connection = conDM_DR
         myCommand.CommandType = CommandType.Text
 
-        Dim startDatetime As DateTime = Now()
-
         Try
             myCommand.CommandText = "SELECT     CAST(Orders.ID AS nvarchar(50)) + ',' + CASE WHEN Orders.CustomerID IS NULL THEN 'NULL' ELSE CAST(Orders.CustomerID as nvarchar(50)) END + ',' +CASE WHEN Orders.ArchitectID IS NULL THEN 'NULL' ELSE CAST(Orders.ArchitectID as nvarchar(50)) END + ',' +'''' + CONVERT(nvarchar(50), Orders.Sent, 120) + '''' + ',' +CAST(Orders.ProjectID AS nvarchar(50)) + ',' + CAST(Orders.IsBindedToCustomer AS nvarchar(5)) + ',' + CASE WHEN Orders.AlternateID IS NULL THEN 'NULL' ELSE  '''' + REPLACE(Orders.AlternateID, '''', '''''') + '''' END + ',' + CAST(Orders.IsPrinted AS nvarchar(5)) + ',' + CAST(Orders.BranchID AS nvarchar(50)) + ',' + '''" & Format(ModifDate, "yyyy-MM-dd HH:mm:ss") & "''' + ',' + CAST(Orders.IsResent AS nvarchar(50)) FROM Orders WHERE Orders.ID = " & OrderID
             oRecId = myCommand.ExecuteScalar
@@ -210,7 +208,6 @@ Partial Public Class DatabaseImporter
         Dim conMySqlDet As New MySqlConnection
         Dim mCommand As New MySqlCommand
         Dim myRead As MySqlDataReader
-        Dim oRecId As Object
         ImportOrder = False
 
         Dim myCommand As New SqlCommand
@@ -224,8 +221,7 @@ Partial Public Class DatabaseImporter
             myCommand.Connection = conDM_DR
             myCommand.CommandType = CommandType.Text
             myCommand.CommandText = "IF EXISTS (SELECT ID FROM Orders WHERE ID = " & OrderID & ") SELECT 1 ELSE SELECT 0"
-            Dim recId = myCommand.ExecuteScalar
-            If CInt(recId) = 1 Then
+            If CInt(myCommand.ExecuteScalar) = 1 Then
                 conDM_DR.Close()
                 Exit Function
             End If
@@ -296,10 +292,10 @@ Partial Public Class DatabaseImporter
                                  "'" & Replace(ConvertHebToUni(myRead.GetValue(11)), "'", "''") & "') "
 
                 myCommand.CommandText = sqlOrder
-                oRecId = myCommand.ExecuteScalar
+                myCommand.ExecuteScalar()
 
                 myCommand.CommandText = sqlOrderData
-                oRecId = myCommand.ExecuteScalar
+                myCommand.ExecuteScalar()
 
                 PCH("Add OrderID:" & OrderID, True)
             Else

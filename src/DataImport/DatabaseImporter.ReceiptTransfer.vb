@@ -8,12 +8,10 @@ Partial Public Class DatabaseImporter
         Dim conMySqlDet As New MySql.Data.MySqlClient.MySqlConnection
         Dim cmdMySQL As New MySql.Data.MySqlClient.MySqlCommand
         Dim rdMySQL As MySql.Data.MySqlClient.MySqlDataReader
-        Dim Row, FieldCount As Integer
-        Dim BuldRecordID As Long
+        Dim FieldCount As Integer
         Dim i, j As Long
         Dim Data() As Object
-        Dim Value, n As String
-        Dim LastSyncD As DateTime
+        Dim n As String
 
         ' Every failure path below appends a timestamped block here and returns early, so after
         ' the call the caller reads this text and _Error to learn the outcome.
@@ -27,8 +25,6 @@ Partial Public Class DatabaseImporter
             Throw New Exception("Initialization failed!")
         End If
 
-        Dim TimeRun As Date
-
         n = ""
         _Error = False
 
@@ -38,7 +34,6 @@ Partial Public Class DatabaseImporter
         System.Windows.Forms.Application.DoEvents()
         ShowLog()
 
-        LastSyncD = DateAdd(DateInterval.Minute, -5, Now)
         LastTransferReceipt = GetParamSQL("LastTransferReceipt", "20000101 00:00:00", False, "")
 
 
@@ -205,7 +200,7 @@ Partial Public Class DatabaseImporter
                 SQLCommand1.Parameters.AddWithValue("@AlternateID", NullIfText(Data(6)))
                 SQLCommand1.Parameters.AddWithValue("@IsPrinted", Data(7))
                 SQLCommand1.Parameters.AddWithValue("@BranchID", Data(8))
-                BuldRecordID = SQLCommand1.ExecuteScalar
+                SQLCommand1.ExecuteScalar()
                 SQLCommand1.Parameters.Clear()
 
             Catch ex As SqlClient.SqlException
@@ -373,7 +368,7 @@ Partial Public Class DatabaseImporter
             SQLCommand1.Parameters.AddWithValue("@PaymentAddr", Data(8))
             SQLCommand1.Parameters.AddWithValue("@PaymentPhone", Data(9))
             Try
-                BuldRecordID = SQLCommand1.ExecuteScalar
+                SQLCommand1.ExecuteScalar()
                 SQLCommand1.Parameters.Clear()
             Catch ex As SqlClient.SqlException
                 _Error = True

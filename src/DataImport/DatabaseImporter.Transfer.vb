@@ -67,7 +67,7 @@ Namespace DataImport
                     "   BEGIN " & _
                     "CREATE TABLE [dbo].[#CDEX]( [UniqueID] [int] NOT NULL DEFAULT (0) PRIMARY KEY CLUSTERED, [ModifDate] [datetime] NULL) " & _
                     "   END"
-                value = SQLCommand1.ExecuteNonQuery()
+                SQLCommand1.ExecuteNonQuery()
             Catch ex As SqlException
                 _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
                 _ErrorText &= "MS SQL Error! Error N " & ex.Number & vbNewLine & ex.Message & vbNewLine & ex.Procedure
@@ -198,7 +198,7 @@ Namespace DataImport
                     SQLCommand1.Parameters.AddWithValue("@ToBranch", TransferValue(values(20)))
                     SQLCommand1.Parameters.AddWithValue("@SrcUniqueID", TransferValue(values(21)))
                     Try
-                        index = SQLCommand1.ExecuteNonQuery()
+                        SQLCommand1.ExecuteNonQuery()
                     Finally
                         SQLCommand1.Parameters.Clear()
                     End Try
@@ -323,7 +323,7 @@ Namespace DataImport
                         SQLCommand1.CommandText = "SELECT MAX(NN) FROM LogUpdate WHERE OperationID = 4 AND TableID = 1 AND ModifDate < '" & Format(DateAdd(DateInterval.Day, -10, Now()), "yyyyMMdd") & "' "
                         value = SQLCommand1.ExecuteScalar()
                         If IsNumeric(value) Then
-                            LastTransferSendID = CInt(CLng(value))
+                            LastTransferSendID = CInt(value)
                         End If
                     Catch ex As SqlException
                         _ErrorText &= Format(Now(), "dd/MM/yy HH:mm:ss ")
@@ -546,7 +546,7 @@ Namespace DataImport
                             MySQLCommand1.CommandText = Com
                             If Not _Error Then
                                 MySQLCommand1.CommandTimeout = 900
-                                index = MySQLCommand1.ExecuteScalar
+                                MySQLCommand1.ExecuteScalar()
                                 LastTransferSendID = LogNN
                                 SetParamSQL("LastTransferSendID", LogNN, "   ")
                             End If

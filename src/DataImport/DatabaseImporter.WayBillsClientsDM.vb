@@ -100,7 +100,7 @@ Partial Public Class DatabaseImporter
                 SQLCommand1.Parameters.AddWithValue("@pBranchID", ToSqlParamValue(oRes(8)))
                 SQLCommand1.Parameters.AddWithValue("@pIsResent", ToSqlParamValue(oRes(10)))
                 Try
-                    Chek = SQLCommand1.ExecuteScalar()
+                    SQLCommand1.ExecuteScalar()
                 Finally
                     SQLCommand1.Parameters.Clear()
                 End Try
