@@ -67,8 +67,7 @@ Namespace DataImport
 
             ReturnCode += 10
 
-            SyncVersion = My.Application.Info.Version.Major * 1000000000L + My.Application.Info.Version.Minor * 1000000L _
-                                   + My.Application.Info.Version.Build * 1000L + My.Application.Info.Version.Revision
+            SyncVersion = VersionToLong(My.Application.Info.Version)
 
             If IsUpdateSynchronizationStatusWEB Then
 
